@@ -77,7 +77,6 @@ Partial Public Class Form1
 
 #Region "SMTP e-Mailing"
 
-    Public Delegate Sub SendeEinsatzMailDelegate(ByVal EID As String, ByVal MailTo As String, ByVal MailSubj As String, ByVal MailOpt As MailOptionen)
     ''' <summary>
     ''' Runs on the UI thread. Calls from other threads are marshalled with Invoke, which blocks the
     ''' caller until the mail has been queued.

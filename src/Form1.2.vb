@@ -185,7 +185,7 @@ Partial Public Class Form1
                                 For eI As Integer = LBound(EListe) To UBound(EListe)
                                     If EListe(eI) IsNot Nothing Then
                                         Dim Level As Integer
-                                        If DateTime.Now.Subtract(EListe(eI).ZeitBeginn()).TotalHours < TMaxAlter Or (DateTime.Compare(EListe(eI).ZeitEnde, EListe(eI).ZeitBeginn) < 0 And DateTime.Now.Subtract(EListe(eI).ZeitBeginn()).TotalHours < TMaxAlterOffen) Then
+                                        If DateTime.Now.Subtract(EListe(eI).ZeitBeginn).TotalHours < TMaxAlter Or (DateTime.Compare(EListe(eI).ZeitEnde, EListe(eI).ZeitBeginn) < 0 And DateTime.Now.Subtract(EListe(eI).ZeitBeginn).TotalHours < TMaxAlterOffen) Then
                                             Level = lUser2(EListe(eI).GruppePri, "$" + EListe(eI).GruppenRW, "$" + EListe(eI).GruppenRO)
                                             If EListe(eI).GruppePri = "" Then Level = 2
                                             If Level > 0 Then

@@ -19,7 +19,6 @@ Partial Public Class Form1
 
 #Region "Deklarationen"
 
-    Dim ConnectedClients$
 
 #End Region
 
@@ -114,7 +113,6 @@ Partial Public Class Form1
 
 #Region "ListViews"
 
-    Delegate Sub UpdateListViewDelegate()
     Public Sub UpdateListView()
         ' InvokeRequired required compares the thread ID of the
         ' calling thread to the thread ID of the creating thread.
@@ -279,7 +277,6 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Delegate Sub UpdateClientListViewDelegate()
     Public Sub UpdateClientListView()
         ' InvokeRequired required compares the thread ID of the
         ' calling thread to the thread ID of the creating thread.
@@ -480,7 +477,6 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Delegate Sub UpdateTCstatusDelegate()
     Public Sub UpdateTCstatus()
         If Me.InvokeRequired Then
             Dim d As New UpdateTCstatusDelegate(AddressOf UpdateTCstatus)

@@ -9,7 +9,6 @@ Partial Public Class Form1
 
     Inherits System.Windows.Forms.Form
 
-    Private WithEvents s, sAAF As TCPsck.NetServer
 
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick

@@ -70,7 +70,6 @@ Partial Public Class Form1
 
 #Region "Connect Control TCC"
     'ReceiveFrom TCC Server
-    Private Delegate Sub delRecDataTC(ByVal Data As String)
     Private Sub RecDataTC(ByVal Data As String) Handles TCCl.ReceivedData
         ' Events arrive on the socket thread; the handler touches form state, so it is re-run on
         ' the UI thread.
@@ -108,7 +107,6 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Delegate Sub delClientDisConnectedTC(ByVal Why As String)
     Private Sub ClientDisConnectedTC(ByVal Why As String) Handles TCCl.Disconnected
         If Me.InvokeRequired = True Then
             Dim d As New delClientDisConnectedTC(AddressOf ClientDisConnectedTC)
@@ -147,7 +145,6 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Delegate Sub delClientConnectedTC(ByVal IP As String, ByVal Port As Integer)
     Private Sub ClientConnectedTC(ByVal IP As String, ByVal Port As Integer) Handles TCCl.Connected
         If Me.InvokeRequired = True Then
             Dim d As New delClientConnectedTC(AddressOf ClientConnectedTC)
@@ -184,7 +181,6 @@ Partial Public Class Form1
 
 #Region "Connect Control TCCS"
     'ReceiveFrom TCC SSL Server
-    Private Delegate Sub delRecDataTCS(ByVal Data As String)
     Private Sub RecDataTCS(ByVal Data As String) Handles TCClS.ReceivedData
         If Me.InvokeRequired = True Then
             Dim d As New delRecDataTCS(AddressOf RecDataTCS)

@@ -149,6 +149,7 @@ Module ModGlobals
     Public AccessLogLevel As Integer = 1 'ALL ; CONNECT, DISCONNECT, ERROR
     Public ConnectionCount As Integer = 0
     Public SystemShutdown As Boolean = False
+    Public Const WM_QUERYENDSESSION As Integer = &H11
 
     Public FMScoll As New Collection
 

@@ -434,9 +434,9 @@ Module ModHTTP
                     Dim Zugriff As Integer
 
                     ' Zugriff auf Einsatz ermitteln
-                    Zugriff = lUser.GetZugriff(EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO)
+                    Zugriff = lUser.Berechtigung(EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO)
                     ' An incident without a primary group is writable for every user, whatever
-                    ' GetZugriff returned.
+                    ' Berechtigung returned.
                     If EListe(i).GruppePri = "" Then Zugriff = 2
 
                     ' Nur was mit Leserecht
@@ -491,7 +491,7 @@ Module ModHTTP
                     Dim Zugriff As Integer
 
                     ' Zugriff auf Einsatz ermitteln
-                    Zugriff = lUser.GetZugriff(EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO)
+                    Zugriff = lUser.Berechtigung(EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO)
                     If EListe(i).GruppePri = "" Then Zugriff = 2
 
                     ' Nur was mit Schreibrecht

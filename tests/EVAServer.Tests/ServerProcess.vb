@@ -1,0 +1,149 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+''' <summary>
+''' Starts the built program as a process in a temporary folder with its own config, as the
+''' README does, and stops it again.
+''' </summary>
+Public Class ServerProcess
+    Implements IDisposable
+
+    Public Shared ReadOnly Latin1 As Encoding = Encoding.GetEncoding(1252)
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "eva" & Guid.NewGuid.ToString("N"))
+    Private Proc As Process
+    Private ReadOnly Output As New StringBuilder
+
+    Public Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+    End Function
+
+    Public Sub New(ByVal Config As String)
+        Directory.CreateDirectory(Dir)
+        WriteFile("server.cfg", Config)
+    End Sub
+
+    Public Sub WriteFile(ByVal Name As String, ByVal Content As String)
+        File.WriteAllText(Path.Combine(Dir, Name), Content.Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf), Latin1)
+    End Sub
+
+    Public Function ReadFile(ByVal Name As String) As String
+        Return File.ReadAllText(Path.Combine(Dir, Name), Latin1)
+    End Function
+
+    ''' <summary>Starts the program and waits until Port accepts connections.</summary>
+    Public Sub Start(ByVal Port As Integer)
+        Dim Exe As String = Path.Combine(Path.GetDirectoryName(GetType(ServerProcess).Assembly.Location), "EVAServer.exe")
+        Dim psi As New ProcessStartInfo("mono", """" & Exe & """ /nowarn server.cfg") With {
+            .WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        psi.EnvironmentVariables("LANG") = "de_DE.ISO-8859-1"
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Proc = New Process With {.StartInfo = psi}
+        AddHandler Proc.OutputDataReceived, Sub(o, e) Output.Append(e.Data & vbLf)
+        AddHandler Proc.ErrorDataReceived, Sub(o, e) Output.Append(e.Data & vbLf)
+        Proc.Start()
+        Proc.BeginOutputReadLine()
+        Proc.BeginErrorReadLine()
+        Dim Until As Date = Now.AddSeconds(90)
+        Do
+            Try
+                Using c As New TcpClient("127.0.0.1", Port)
+                End Using
+                Return
+            Catch ex As SocketException
+                If Proc.HasExited Or Now > Until Then Throw New Exception("program did not listen on " & Port & ": " & Output.ToString)
+                Thread.Sleep(300)
+            End Try
+        Loop
+    End Sub
+
+    Public Sub [Stop]()
+        If Proc IsNot Nothing AndAlso Not Proc.HasExited Then
+            Proc.Kill()
+            Proc.WaitForExit(10000)
+        End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        [Stop]()
+        Try
+            Directory.Delete(Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>Polls Condition until it holds or Seconds have passed.</summary>
+    Public Shared Function WaitFor(ByVal Condition As Func(Of Boolean), Optional ByVal Seconds As Integer = 20) As Boolean
+        Dim Until As Date = Now.AddSeconds(Seconds)
+        Do
+            Try
+                If Condition() Then Return True
+            Catch
+            End Try
+            If Now > Until Then Return False
+            Thread.Sleep(200)
+        Loop
+    End Function
+End Class
+
+''' <summary>
+''' A client of the line protocol: each line is Encrypt(line, key) ended with CRLF.
+''' </summary>
+Public Class LineClient
+    Implements IDisposable
+
+    Private ReadOnly Tcp As TcpClient
+    Private ReadOnly Key As String
+    Private ReadOnly Reader As StreamReader
+    Public ReadOnly Lines As New List(Of String)
+
+    Public Sub New(ByVal Port As Integer, ByVal Key As String)
+        Me.Key = Key
+        Tcp = New TcpClient("127.0.0.1", Port)
+        Reader = New StreamReader(Tcp.GetStream, ServerProcess.Latin1)
+        Dim t As New Thread(AddressOf ReadLoop) With {.IsBackground = True}
+        t.Start()
+    End Sub
+
+    Private Sub ReadLoop()
+        Try
+            Do
+                Dim l As String = Reader.ReadLine()
+                If l Is Nothing Then Exit Do
+                If l = "" Then Continue Do
+                SyncLock Lines
+                    Lines.Add(If(Key = "" Or l.StartsWith("UNAUTHORIZED") Or l.StartsWith("MAXCONN"), l, EVA_Server.ModGlobals.Decrypt(l, Key)))
+                End SyncLock
+            Loop
+        Catch
+        End Try
+        SyncLock Lines
+            Lines.Add("<closed>")
+        End SyncLock
+    End Sub
+
+    Public Sub Send(ByVal Line As String)
+        Dim b() As Byte = ServerProcess.Latin1.GetBytes(If(Key = "", Line, EVA_Server.ModGlobals.Encrypt(Line, Key)) & vbCrLf)
+        Tcp.GetStream.Write(b, 0, b.Length)
+    End Sub
+
+    ''' <summary>Waits for a received line that contains Text and returns it, or Nothing.</summary>
+    Public Function WaitLine(ByVal Text As String, Optional ByVal Seconds As Integer = 20) As String
+        Dim Found As String = Nothing
+        ServerProcess.WaitFor(Function()
+                                  SyncLock Lines
+                                      Found = Lines.FirstOrDefault(Function(l) l.Contains(Text))
+                                  End SyncLock
+                                  Return Found IsNot Nothing
+                              End Function, Seconds)
+        Return Found
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Tcp.Close()
+    End Sub
+End Class
