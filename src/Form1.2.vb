@@ -299,6 +299,45 @@ Partial Public Class Form1
         Next
     End Sub
 
+    ''' <summary>
+    ''' Unterminated rest of each client's data, by "ip:port". The server raises its events on
+    ''' this form's thread.
+    ''' </summary>
+    Private RecDataOffenClients As New Dictionary(Of String, String)
+
+    Private Sub scon(ByVal IPPort As String) Handles s.ClientConnected
+        ClListeUpdate(IPPort, "", "")
+        UpdateClientListView()
+        If AccessLogLevel > 0 Then AccessLogWrite("0", "CONNECT", "", "", IPPort)
+    End Sub
+
+    Private Sub sdis(ByVal IPPort As String) Handles s.ClientDisconnected
+        RecDataOffenClients.Remove(IPPort)
+        If ClListeIndex(IPPort) > -1 Then ClListeUpdate(IPPort, "", "-")
+        UpdateClientListView()
+        If AccessLogLevel > 0 Then AccessLogWrite("0", "DISCONNECT", "", "", IPPort)
+    End Sub
+
+    Private Sub sdata(ByVal Data As String) Handles s.ClientDataReceived
+        Dim IPPort As String = Data.Substring(0, InStr(Data, ">") - 1)
+        Dim Offen As String = ""
+        RecDataOffenClients.TryGetValue(IPPort, Offen)
+        Dim Lines() As String = Split(Offen & Data.Substring(InStr(Data, ">")), vbCrLf)
+        ' The last piece has no line end yet; it waits for the next chunk.
+        RecDataOffenClients(IPPort) = Lines(UBound(Lines))
+        If RecDataOffenClients(IPPort).Length > 2 * 1600 Then RecDataOffenClients(IPPort) = ""
+        For i As Integer = 0 To UBound(Lines) - 1
+            If Lines(i) <> "" Then PreProcData(Decrypt(Lines(i), edServerKey), IPPort)
+        Next
+    End Sub
+
+    Private Sub slis(ByVal Port As Integer) Handles s.Listening
+    End Sub
+
+    Private Sub sclo() Handles s.Closed
+        RecDataOffenClients.Clear()
+    End Sub
+
     Private Sub Form1_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         SettingsSave()
         SaveFzgStatus()

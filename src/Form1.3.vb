@@ -22,6 +22,9 @@ Partial Public Class Form1
             TCgeraet(2) = New TETRAgeraetClass
             TCgeraet(3) = New TETRAgeraetClass
             TCgeraet(4) = New TETRAgeraetClass
+            For i As Integer = 0 To UBound(WSSCl)
+                WSSCl(i) = New WSSClClass
+            Next
 
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12 Or Net.SecurityProtocolType.Tls11
 

@@ -71,7 +71,7 @@ Public Class ServerProcess
     Public Sub Dispose() Implements IDisposable.Dispose
         [Stop]()
         Try
-            Directory.Delete(Dir, True)
+            If Environment.GetEnvironmentVariable("EVA_KEEP") Is Nothing Then Directory.Delete(Dir, True)
         Catch
         End Try
     End Sub
@@ -141,6 +141,16 @@ Public Class LineClient
                                   Return Found IsNot Nothing
                               End Function, Seconds)
         Return Found
+    End Function
+
+    ''' <summary>Asserts that a line with Text arrives, and returns it.</summary>
+    Public Function Expect(ByVal Text As String, Optional ByVal Seconds As Integer = 20) As String
+        Expect = WaitLine(Text, Seconds)
+        If Expect Is Nothing Then
+            SyncLock Lines
+                Throw New Xunit.Sdk.XunitException("no line with " & Text & " in: " & String.Join(" / ", Lines))
+            End SyncLock
+        End If
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

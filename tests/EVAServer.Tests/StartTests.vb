@@ -10,7 +10,7 @@ Public Class StartTests
             Using c As New TcpClient("127.0.0.1", AAFPort)
                 Assert.True(c.Connected)
             End Using
-            Assert.True(Directory.Exists(Path.Combine(srv.Dir, "Einsätze")))
+            Assert.True(ServerProcess.WaitFor(Function() Directory.Exists(Path.Combine(srv.Dir, "Einsätze"))))
         End Using
     End Sub
 
