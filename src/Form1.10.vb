@@ -126,10 +126,23 @@ Partial Public Class Form1
         End Try
     End Sub
     Private Sub sdisAFF(Mess As String) Handles sAAF.ClientDisconnected
-
+        RecDataOffenAAF.Remove(Mess)
     End Sub
 
-    Private Sub sdataAAF(Data As String) Handles sAAF.ClientDataReceived
+    Private RecDataOffenAAF As New Dictionary(Of String, String)
+
+    ''' <summary>
+    ''' A chunk can hold several lines, each encrypted with its own key character: they are
+    ''' handled one by one.
+    ''' </summary>
+    Private Sub sdataAAFLines(ByVal Data As String) Handles sAAF.ClientDataReceived
+        Dim IPPort As String = ""
+        For Each l As String In ClientLines(Data, RecDataOffenAAF, IPPort)
+            sdataAAF(IPPort & ">" & l & vbCrLf)
+        Next
+    End Sub
+
+    Private Sub sdataAAF(Data As String)
         Dim myIP As String
         Dim myData As String
         Try

@@ -319,17 +319,28 @@ Partial Public Class Form1
     End Sub
 
     Private Sub sdata(ByVal Data As String) Handles s.ClientDataReceived
-        Dim IPPort As String = Data.Substring(0, InStr(Data, ">") - 1)
-        Dim Offen As String = ""
-        RecDataOffenClients.TryGetValue(IPPort, Offen)
-        Dim Lines() As String = Split(Offen & Data.Substring(InStr(Data, ">")), vbCrLf)
-        ' The last piece has no line end yet; it waits for the next chunk.
-        RecDataOffenClients(IPPort) = Lines(UBound(Lines))
-        If RecDataOffenClients(IPPort).Length > 2 * 1600 Then RecDataOffenClients(IPPort) = ""
-        For i As Integer = 0 To UBound(Lines) - 1
-            If Lines(i) <> "" Then PreProcData(Decrypt(Lines(i), edServerKey), IPPort)
+        Dim IPPort As String = ""
+        For Each l As String In ClientLines(Data, RecDataOffenClients, IPPort)
+            PreProcData(Decrypt(l, edServerKey), IPPort)
         Next
     End Sub
+
+    ''' <summary>
+    ''' The complete non-empty lines of a received chunk "ip:port>data"; the unterminated rest
+    ''' waits in Offen for that client's next chunk.
+    ''' </summary>
+    Private Function ClientLines(ByVal Data As String, ByVal Offen As Dictionary(Of String, String), ByRef IPPort As String) As List(Of String)
+        IPPort = Data.Substring(0, InStr(Data, ">") - 1)
+        Dim Rest As String = ""
+        Offen.TryGetValue(IPPort, Rest)
+        Dim Lines() As String = Split(Rest & Data.Substring(InStr(Data, ">")), vbCrLf)
+        Offen(IPPort) = Lines(UBound(Lines))
+        If Offen(IPPort).Length > 2 * 1600 Then Offen(IPPort) = ""
+        ClientLines = New List(Of String)
+        For i As Integer = 0 To UBound(Lines) - 1
+            If Lines(i) <> "" Then ClientLines.Add(Lines(i))
+        Next
+    End Function
 
     Private Sub slis(ByVal Port As Integer) Handles s.Listening
     End Sub

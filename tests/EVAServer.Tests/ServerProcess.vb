@@ -4,16 +4,26 @@ Imports System.Text
 Imports System.Threading
 
 ''' <summary>
-''' Starts the built program as a process in a temporary folder with its own config, as the
-''' README does, and stops it again.
+''' A program of this repository (the server or the stand-ins of stubs/) run under Mono, with
+''' its output collected and its standard input open.
 ''' </summary>
-Public Class ServerProcess
+Public Class ChildProcess
     Implements IDisposable
 
     Public Shared ReadOnly Latin1 As Encoding = Encoding.GetEncoding(1252)
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "eva" & Guid.NewGuid.ToString("N"))
-    Private Proc As Process
-    Private ReadOnly Output As New StringBuilder
+    Protected Proc As Process
+    Protected ReadOnly Output As New StringBuilder
+
+    Public Sub New()
+        Directory.CreateDirectory(Dir)
+    End Sub
+
+    ''' <summary>Starts a stand-in: mono stubs.exe Args.</summary>
+    Public Sub New(ByVal Args As String)
+        Me.New()
+        Launch("stubs.exe", Args)
+    End Sub
 
     Public Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
@@ -22,9 +32,44 @@ Public Class ServerProcess
         l.Stop()
     End Function
 
-    Public Sub New(ByVal Config As String)
-        Directory.CreateDirectory(Dir)
-        WriteFile("server.cfg", Config)
+    Protected Sub Launch(ByVal Exe As String, ByVal Args As String)
+        Exe = Path.Combine(Path.GetDirectoryName(GetType(ChildProcess).Assembly.Location), Exe)
+        Dim psi As New ProcessStartInfo("mono", """" & Exe & """ " & Args) With {.WorkingDirectory = Dir, .UseShellExecute = False,
+            .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
+        psi.EnvironmentVariables("LANG") = "de_DE.ISO-8859-1"
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Output.Clear()
+        Proc = New Process With {.StartInfo = psi}
+        AddHandler Proc.OutputDataReceived, Sub(o, e) AddOutput(e.Data)
+        AddHandler Proc.ErrorDataReceived, Sub(o, e) AddOutput(e.Data)
+        Proc.Start()
+        Proc.BeginOutputReadLine()
+        Proc.BeginErrorReadLine()
+    End Sub
+
+    Private Sub AddOutput(ByVal Line As String)
+        SyncLock Output
+            Output.Append(Line & vbLf)
+        End SyncLock
+    End Sub
+
+    Public ReadOnly Property Printed As String
+        Get
+            SyncLock Output
+                Return Output.ToString
+            End SyncLock
+        End Get
+    End Property
+
+    ''' <summary>Asserts that the process prints Text.</summary>
+    Public Sub ExpectOutput(ByVal Text As String, Optional ByVal Seconds As Integer = 30)
+        If Not WaitFor(Function() Printed.Contains(Text), Seconds) Then Throw New Xunit.Sdk.XunitException("no output " & Text & " in: " & Printed)
+    End Sub
+
+    ''' <summary>Writes a line to the process's standard input.</summary>
+    Public Sub Send(ByVal Line As String)
+        Proc.StandardInput.WriteLine(Line)
+        Proc.StandardInput.Flush()
     End Sub
 
     Public Sub WriteFile(ByVal Name As String, ByVal Content As String)
@@ -34,32 +79,6 @@ Public Class ServerProcess
     Public Function ReadFile(ByVal Name As String) As String
         Return File.ReadAllText(Path.Combine(Dir, Name), Latin1)
     End Function
-
-    ''' <summary>Starts the program and waits until Port accepts connections.</summary>
-    Public Sub Start(ByVal Port As Integer)
-        Dim Exe As String = Path.Combine(Path.GetDirectoryName(GetType(ServerProcess).Assembly.Location), "EVAServer.exe")
-        Dim psi As New ProcessStartInfo("mono", """" & Exe & """ /nowarn server.cfg") With {
-            .WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        psi.EnvironmentVariables("LANG") = "de_DE.ISO-8859-1"
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Proc = New Process With {.StartInfo = psi}
-        AddHandler Proc.OutputDataReceived, Sub(o, e) Output.Append(e.Data & vbLf)
-        AddHandler Proc.ErrorDataReceived, Sub(o, e) Output.Append(e.Data & vbLf)
-        Proc.Start()
-        Proc.BeginOutputReadLine()
-        Proc.BeginErrorReadLine()
-        Dim Until As Date = Now.AddSeconds(90)
-        Do
-            Try
-                Using c As New TcpClient("127.0.0.1", Port)
-                End Using
-                Return
-            Catch ex As SocketException
-                If Proc.HasExited Or Now > Until Then Throw New Exception("program did not listen on " & Port & ": " & Output.ToString)
-                Thread.Sleep(300)
-            End Try
-        Loop
-    End Sub
 
     Public Sub [Stop]()
         If Proc IsNot Nothing AndAlso Not Proc.HasExited Then
@@ -91,6 +110,39 @@ Public Class ServerProcess
 End Class
 
 ''' <summary>
+''' The built program, started as the README does in a temporary folder with its own config.
+''' </summary>
+Public Class ServerProcess
+    Inherits ChildProcess
+
+    Public Sub New(ByVal Config As String)
+        WriteFile("server.cfg", Config)
+    End Sub
+
+    ''' <summary>
+    ''' Starts the program and waits until Port accepts connections. Mono now and then fails
+    ''' to open the display at the start; the program is then started again.
+    ''' </summary>
+    Public Sub Start(ByVal Port As Integer)
+        For Attempt As Integer = 1 To 3
+            Launch("EVAServer.exe", "/nowarn server.cfg")
+            Dim Until As Date = Now.AddSeconds(90)
+            Do
+                Try
+                    Using c As New TcpClient("127.0.0.1", Port)
+                    End Using
+                    Return
+                Catch ex As SocketException
+                    If Proc.HasExited And Printed.Contains("Could not open display") And Attempt < 3 Then Exit Do
+                    If Proc.HasExited Or Now > Until Then Throw New Exception("program did not listen on " & Port & ": " & Printed)
+                    Thread.Sleep(300)
+                End Try
+            Loop
+        Next
+    End Sub
+End Class
+
+''' <summary>
 ''' A client of the line protocol: each line is Encrypt(line, key) ended with CRLF.
 ''' </summary>
 Public Class LineClient
@@ -104,7 +156,7 @@ Public Class LineClient
     Public Sub New(ByVal Port As Integer, ByVal Key As String)
         Me.Key = Key
         Tcp = New TcpClient("127.0.0.1", Port)
-        Reader = New StreamReader(Tcp.GetStream, ServerProcess.Latin1)
+        Reader = New StreamReader(Tcp.GetStream, ChildProcess.Latin1)
         Dim t As New Thread(AddressOf ReadLoop) With {.IsBackground = True}
         t.Start()
     End Sub
@@ -127,7 +179,7 @@ Public Class LineClient
     End Sub
 
     Public Sub Send(ByVal Line As String)
-        Dim b() As Byte = ServerProcess.Latin1.GetBytes(If(Key = "", Line, EVA_Server.ModGlobals.Encrypt(Line, Key)) & vbCrLf)
+        Dim b() As Byte = ChildProcess.Latin1.GetBytes(If(Key = "", Line, EVA_Server.ModGlobals.Encrypt(Line, Key)) & vbCrLf)
         Tcp.GetStream.Write(b, 0, b.Length)
     End Sub
 

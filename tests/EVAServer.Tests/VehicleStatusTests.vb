@@ -1,0 +1,86 @@
+''' <summary>
+''' Vehicle status: the AAF server, the upstream AAF link between two instances and the FMS
+''' server link to the decoder stand-in.
+''' </summary>
+Public Class VehicleStatusTests
+
+    Private Shared ReadOnly Time As String = Now.ToString("dd.MM.yyyy HH:mm:ss")
+
+    Private Shared Function Config(ByVal Port As Integer, ByVal AAFPort As Integer, Optional ByVal Extra As String = "") As String
+        Return "SERVERPORT=" & Port & vbLf & "AAFLOCALPORT=" & AAFPort & vbLf & "KRYPT=clkey" & vbLf & "KRYPTSTATUS=aafkey" & vbLf & Extra
+    End Function
+
+    <Fact>
+    Public Sub AAFClientsGetStatusAndPositionsFilteredByTheirID()
+        Dim Port As Integer = ChildProcess.FreePort(), AAFPort As Integer = ChildProcess.FreePort()
+        Using srv As New ServerProcess(Config(Port, AAFPort, "UIDAAF=wache;^61" & vbLf))
+            srv.Start(AAFPort)
+            Using sender As New LineClient(AAFPort, "aafkey"), all As New LineClient(AAFPort, "aafkey"), wache As New LineClient(AAFPort, "aafkey")
+                wache.Send(":ID:|wache")
+                Threading.Thread.Sleep(1000)
+                sender.Send(":FZ:|71234567|2|" & Time)
+                sender.Send(":FZ:|61234567|3|" & Time)
+                sender.Send(":FP:|61234567|8.5|50.1")
+                all.Expect(":FZ:|71234567|2|")
+                all.Expect(":FZ:|61234567|3|")
+                all.Expect(":FP:|61234567|8.5")
+                wache.Expect(":FZ:|61234567|3|")
+                Assert.Empty(wache.Lines.Where(Function(l) l.Contains("71234567")))
+            End Using
+            ' A new client gets the current states; a position query returns the stored ones.
+            Using late As New LineClient(AAFPort, "aafkey")
+                late.Expect(":FZ:|61234567|3|")
+                late.Send(":FP:|?|300")
+                late.Expect(":FP:|61234567|8.5")
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpstreamLinkRelaysStatusBothWays()
+        Dim PortA As Integer = ChildProcess.FreePort(), AAFA As Integer = ChildProcess.FreePort()
+        Dim PortB As Integer = ChildProcess.FreePort(), AAFB As Integer = ChildProcess.FreePort()
+        Using a As New ServerProcess(Config(PortA, AAFA)),
+              b As New ServerProcess(Config(PortB, AAFB, "UPSTREAMAAFSERVERADDR=127.0.0.1" & vbLf & "UPSTREAMAAFSERVERPORT=" & AAFA & vbLf &
+                                                         "UPSTREAMAAFSERVERMODE=2" & vbLf & "UPSTREAMAAFSERVERKRYPT=aafkey" & vbLf))
+            a.Start(AAFA)
+            b.Start(AAFB)
+            Using ca As New LineClient(AAFA, "aafkey"), cb As New LineClient(AAFB, "aafkey")
+                ' B's link shows up as a second AAF client of A.
+                Assert.True(ChildProcess.WaitFor(Function()
+                                                     cb.Send(":FZ:|61111111|3|" & Now.ToString("dd.MM.yyyy HH:mm:ss"))
+                                                     Return ca.WaitLine(":FZ:|61111111|3|", 1) IsNot Nothing
+                                                 End Function, 40))
+                ca.Send(":FZ:|62222222|4|" & Time)
+                cb.Expect(":FZ:|62222222|4|")
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FMSDecoderTelegramsReachAAFClientsAndSurviveARestart()
+        Dim Port As Integer = ChildProcess.FreePort(), AAFPort As Integer = ChildProcess.FreePort(), FMSPort As Integer = ChildProcess.FreePort()
+        Using fms As New ChildProcess("fms " & FMSPort),
+              srv As New ServerProcess(Config(Port, AAFPort, "FMSSERVERADR=127.0.0.1" & vbLf & "FMSSERVERPORT=" & FMSPort & vbLf & "CRUPW=pw1" & vbLf & "FMSFILTERORG=6" & vbLf))
+            srv.WriteFile("FMS.csv", "61234567;LF 1;Florian 1;Bem" & vbLf)
+            fms.ExpectOutput("listening")
+            srv.Start(AAFPort)
+            Using aaf As New LineClient(AAFPort, "aafkey")
+                fms.ExpectOutput("PASS:pw1")
+                fms.Send("FMSTlg" & vbTab & "71234567" & vbTab & "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "3" & vbTab & "e" & vbTab & "0")
+                fms.Send("FMSTlg" & vbTab & "61234567" & vbTab & "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "3" & vbTab & "e" & vbTab & "0")
+                aaf.Expect(":FZ:|61234567|3|")
+                ' Status 10 carries the position in 8 hex characters.
+                fms.Send("FMSTlg" & vbTab & "61234567" & vbTab & "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "10" & vbTab & "e" & vbTab & "0" & vbTab & "f" & vbTab & "g" & vbTab & "h" & vbTab & "i" & vbTab & "12345673")
+                Assert.Matches(":FP:\|61234567\|8\.6868\d\d\|50\.6857\d\d\|", aaf.Expect(":FP:"))
+                Assert.Empty(aaf.Lines.Where(Function(l) l.Contains("71234567")))
+            End Using
+            srv.Stop()
+            srv.Start(AAFPort)
+            Using aaf As New LineClient(AAFPort, "aafkey")
+                aaf.Expect(":FZ:|61234567|3|")
+            End Using
+        End Using
+    End Sub
+
+End Class
