@@ -38,6 +38,8 @@ Partial Public Class Form1
                 End If
             End If
             lUser = GetUser(eUsername, True)
+            'Daten vom MasterServer (ohne Client): alle Rechte wie ein Server-Benutzer (Typ 3) ohne Gruppe
+            If ClID = "" Then lUser = New EDokuUserClass("", "", 3, "")
 
             Dim EinsatzGrp As String
             Dim Gruppenlevel As Integer

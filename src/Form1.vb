@@ -68,6 +68,42 @@ Partial Public Class Form1
         InitializeComponent()
     End Sub
 
+#Region "Connect Master"
+    'Anmeldung am MasterServer als Client (Typ 3)
+    Private Sub ClientConnectedMaster(ByVal IP As String, ByVal Port As Integer) Handles MasterCl.Connected
+        If Me.InvokeRequired = True Then
+            Me.Invoke(New delClientConnected(AddressOf ClientConnectedMaster), New Object() {IP, Port})
+        Else
+            RecDataOffenMasterCl = ""
+            MasterClConnectionStart = Now
+            MasterCl.SendData(Encrypt("LOGIN" & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "+" & Delimiter &
+                                      MasterServerUserName & Delimiter2 & MasterServerPasswort & Delimiter2 & Delimiter2 & MaxAlterPaket.ToString, MasterServerKey) & vbCrLf)
+            StatusMaster(MasterServerAdr & ":" & MasterServerPort.ToString & " [" & MasterServerCount.ToString & " seit " & MasterClConnectionStart.ToString("dd.MM. HH:mm") & "]")
+        End If
+    End Sub
+
+    'ReceiveFrom MasterServer: Datensätze wie von einem Client, ohne Client-ID
+    Private Sub RecDataMaster(ByVal Data As String) Handles MasterCl.ReceivedData
+        If Me.InvokeRequired = True Then
+            If Not Me.IsDisposed Then Me.Invoke(New delRecData(AddressOf RecDataMaster), New Object() {Data})
+        Else
+            Dim Lines() As String = Split(RecDataOffenMasterCl & Data, vbCrLf)
+            RecDataOffenMasterCl = Lines(UBound(Lines))
+            If RecDataOffenMasterCl.Length > 10 * 3200 Then RecDataOffenMasterCl = ""
+            Dim Status As String = MasterServerAdr & ":" & MasterServerPort.ToString
+            For i As Integer = 0 To UBound(Lines) - 1
+                If Lines(i) = "" Then Continue For
+                Dim lData As String = Decrypt(Lines(i), MasterServerKey)
+                MasterServerCount += 1
+                ' A refused login (UNAUTHORIZED, MAXCONN) is shown as it is.
+                If lData.StartsWith("UNAUTHORIZED") Or lData.StartsWith("MAXCONN") Then Status = lData.Split(Delimiter)(0) & " " & Status
+                PreProcData(lData, "")
+            Next
+            StatusMaster(Status & " [" & MasterServerCount.ToString & " seit " & MasterClConnectionStart.ToString("dd.MM. HH:mm") & "]")
+        End If
+    End Sub
+#End Region 'Connect Master
+
 #Region "Connect Control TCC"
     'ReceiveFrom TCC Server
     Private Sub RecDataTC(ByVal Data As String) Handles TCCl.ReceivedData
