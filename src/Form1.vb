@@ -143,7 +143,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub ClientDisConnectedTC(ByVal Why As String) Handles TCCl.Disconnected
+    Private Sub ClientDisConnectedTC(ByVal Why As String) Handles TCCl.Disconnected, TCClS.Disconnected
         If Me.InvokeRequired = True Then
             Dim d As New delClientDisConnectedTC(AddressOf ClientDisConnectedTC)
             Me.Invoke(d, New Object() {Why})
@@ -188,30 +188,37 @@ Partial Public Class Form1
         Else
 
             Try
-                Dim aSndstr As String = "/live.json"
-                ' Credentials go into the query only when both user and password are set and the
-                ' key is shorter than 10 characters; otherwise the bare path is requested.
-                If TCServerUserName <> "" And TCServerPasswort <> "" And TCServerKey.Length < 10 Then aSndstr = "/live.json?user=" & TCServerUserName & "&pw=" & TCServerPasswort
-                Dim sndstr As String = "GET " & aSndstr & " HTTP/1.1" & vbCrLf & "User-Agent: e:LION Server v" & My.Application.Info.Version.Major.ToString & "." & My.Application.Info.Version.Minor.ToString & "." & My.Application.Info.Version.Build.ToString & vbCrLf
-                If TCServerKey <> "" Then
-                    ' A non-empty key is sent as a cookie whether or not credentials also went
-                    ' into the query.
-                    sndstr &= "Cookie: UserKey=" & TCServerKey & vbCrLf
-                End If
-                ' The same fixed key is sent on every connect; the reply is recognised only by the
-                ' presence of the Accept header, not its value. The empty line ends the headers.
-                sndstr &= "Sec-WebSocket-Version: 13" & vbCrLf & "Sec-WebSocket-Key: 9NjxsMu8zUgv+vz8QjJXaQ==" & vbCrLf &
-                    "Connection: keep-alive, Upgrade" & vbCrLf &
-                    "Upgrade: websocket" & vbCrLf & vbCrLf
                 ' The link is checked again because it may have dropped between the event and this
                 ' send.
-                If TCCl.IsConnected Then TCCl.SendData(sndstr)
+                If TCCl.IsConnected Then TCCl.SendData(TCUpgradeRequest())
             Catch ex As Exception
             End Try
 
         End If
 
     End Sub
+
+    ''' <summary>
+    ''' The WebSocket upgrade request for /live.json, for the plain and the TLS link.
+    ''' </summary>
+    Private Function TCUpgradeRequest() As String
+        Dim aSndstr As String = "/live.json"
+        ' Credentials go into the query only when both user and password are set and the
+        ' key is shorter than 10 characters; otherwise the bare path is requested.
+        If TCServerUserName <> "" And TCServerPasswort <> "" And TCServerKey.Length < 10 Then aSndstr = "/live.json?user=" & TCServerUserName & "&pw=" & TCServerPasswort
+        Dim sndstr As String = "GET " & aSndstr & " HTTP/1.1" & vbCrLf & "User-Agent: e:LION Server v" & My.Application.Info.Version.Major.ToString & "." & My.Application.Info.Version.Minor.ToString & "." & My.Application.Info.Version.Build.ToString & vbCrLf
+        If TCServerKey <> "" Then
+            ' A non-empty key is sent as a cookie whether or not credentials also went
+            ' into the query.
+            sndstr &= "Cookie: UserKey=" & TCServerKey & vbCrLf
+        End If
+        ' The same fixed key is sent on every connect; the reply is recognised only by the
+        ' presence of the Accept header, not its value. The empty line ends the headers.
+        sndstr &= "Sec-WebSocket-Version: 13" & vbCrLf & "Sec-WebSocket-Key: 9NjxsMu8zUgv+vz8QjJXaQ==" & vbCrLf &
+            "Connection: keep-alive, Upgrade" & vbCrLf &
+            "Upgrade: websocket" & vbCrLf & vbCrLf
+        Return sndstr
+    End Function
 #End Region 'Connect Control TCC
 
 
@@ -247,6 +254,19 @@ Partial Public Class Form1
                     If RecDataOffenTCClS.Length > 10 * 3200 Then RecDataOffenTCClS = ""
                 End If
             End If
+        End If
+    End Sub
+
+    Private Sub ClientConnectedTCS(ByVal IP As String, ByVal Port As Integer) Handles TCClS.Connected
+        If Me.InvokeRequired = True Then
+            If Not Me.IsDisposed Then Me.Invoke(New delClientConnectedTCS(AddressOf ClientConnectedTCS), New Object() {IP, Port})
+        Else
+            RecDataOffenTCClS = ""
+            TCClS.WebSocketStarted = False
+            Try
+                If TCClS.IsConnected Then TCClS.SendData(TCUpgradeRequest())
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 

@@ -394,6 +394,9 @@ Public Class TCPClientSSL
             ' RemoteHost as it was passed to Connect, and skips revocation checks. With no
             ' validation callback, any certificate error throws and lands in the catch below.
             sslStream.AuthenticateAsClient(Me.RemoteHost, Nothing, m_sslProtocols, False)
+            ' Under Mono the receive timeout also bounds the BeginRead loop and would drop an idle
+            ' link, so it holds for the handshake only.
+            tcpClient.ReceiveTimeout = 0
 
             ' Reading starts before IsConnected is set and Connected is raised. ReceivedData
             ' for the first server bytes can therefore fire on another thread before Connected
@@ -585,11 +588,14 @@ Public Class TCPClientSSL
         Dim writeBufer As Byte() = Nothing
 
         Try
-            ' Each BeginWrite sends one buffer. WriteCallback comes back here for the next
-            ' one, and the flag is cleared only when the queue is found empty.
+            ' Each pass sends one buffer and comes back here for the next one; the flag is
+            ' cleared only when the queue is found empty. The write is synchronous: under Mono a
+            ' BeginWrite waits for the pending BeginRead, so nothing would go out until data
+            ' arrives.
             If writePendingData.Count > 0 AndAlso writePendingData.TryDequeue(writeBufer) Then
 
-                sslStream.BeginWrite(writeBufer, 0, writeBufer.Length, AddressOf WriteCallback, sslStream)
+                sslStream.Write(writeBufer, 0, writeBufer.Length)
+                Write(sslStream)
             Else
                 SyncLock writePendingData
                     sendingData = False
@@ -598,7 +604,7 @@ Public Class TCPClientSSL
 
         Catch ex As Exception
 
-            ' If BeginWrite throws, for example because the stream passed in is Nothing, the
+            ' If Write throws, for example because the stream passed in is Nothing, the
             ' dequeued buffer is lost. The flag is cleared so that the next send starts a
             ' fresh chain.
             SyncLock writePendingData
@@ -608,16 +614,6 @@ Public Class TCPClientSSL
     End Sub
 
 
-    Private Sub WriteCallback(ar As IAsyncResult)
-        Dim stream As SslStream = CType(ar.AsyncState, SslStream)
-        Try
-            stream.EndWrite(ar)
-        Catch ex As Exception
-        End Try
-        ' Write is called even when EndWrite failed. The chain then keeps draining or ends
-        ' through the catch in Write, instead of leaving the flag set with nobody to clear it.
-        Write(stream)
-    End Sub
 
     Public Sub SendData(ByVal sData As String)
 

@@ -1,0 +1,138 @@
+Imports System.Net.Security
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
+
+''' <summary>
+''' Stand-in for the WebSocket servers the EVA server connects to as a client: the TETRA
+''' control gateway (TETRACONTROLSERVER*, /live.json) and the Divera socket link (SSLCLURL).
+''' It takes one client, answers its upgrade request, then sends each given line as an
+''' unmasked text frame and prints the frames the client sends. With a PFX (name ending in
+''' .pfx, optionally followed by its password) it speaks TLS.
+''' </summary>
+Module WebSocketServer
+
+    Sub Run(ByVal Port As Integer, ByVal Rest() As String)
+        Dim Pfx As String = Rest.FirstOrDefault(Function(a) a.ToLower.EndsWith(".pfx"))
+        Dim Cert As X509Certificate2 = Nothing
+        If Pfx IsNot Nothing Then
+            Dim i As Integer = Array.IndexOf(Rest, Pfx)
+            Cert = New X509Certificate2(Pfx, If(Rest.Length > i + 1, Rest(i + 1), ""))
+            Rest = Rest.Take(i).ToArray
+        End If
+        Dim Listener As New TcpListener(IPAddress.Loopback, Port)
+        Listener.Start()
+        Console.WriteLine("listening " & Port)
+        Do
+            Using Client As TcpClient = Listener.AcceptTcpClient()
+                Try
+                    Serve(Client, Cert, Rest)
+                Catch ex As Exception
+                    Console.WriteLine("error " & ex.Message)
+                End Try
+                Console.WriteLine("<closed>")
+            End Using
+        Loop
+    End Sub
+
+    Private Sub Serve(ByVal Client As TcpClient, ByVal Cert As X509Certificate2, ByVal Rest() As String)
+        Dim Stream As Stream = Client.GetStream()
+        If Cert IsNot Nothing Then
+            Dim Ssl As New SslStream(Stream)
+            Ssl.AuthenticateAsServer(Cert)
+            Stream = Ssl
+        End If
+        ' The upgrade request: header lines up to the empty line.
+        Dim Key As String = ""
+        Dim Line As String = ReadHeaderLine(Stream)
+        Do While Line <> ""
+            Console.WriteLine(Line)
+            If Line.StartsWith("Sec-WebSocket-Key:", StringComparison.OrdinalIgnoreCase) Then Key = Line.Substring(18).Trim
+            Line = ReadHeaderLine(Stream)
+        Loop
+        Dim Accept As String = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(Key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
+        Dim Reply() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf &
+                                                     "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & Accept & vbCrLf & vbCrLf)
+        Dim WriteLock As New Object
+        SyncLock WriteLock
+            Stream.Write(Reply, 0, Reply.Length)
+            Stream.Flush()
+        End SyncLock
+        Console.WriteLine("upgraded")
+        Dim Sender As New Thread(Sub()
+                                     Try
+                                         For Each l As String In InputLines(Rest)
+                                             Dim Frame() As Byte = EncodeFrame(Encoding.UTF8.GetBytes(l))
+                                             SyncLock WriteLock
+                                                 Stream.Write(Frame, 0, Frame.Length)
+                                                 Stream.Flush()
+                                             End SyncLock
+                                         Next
+                                     Catch
+                                     End Try
+                                 End Sub) With {.IsBackground = True}
+        Sender.Start()
+        PrintFrames(Stream)
+    End Sub
+
+    Private Function ReadHeaderLine(ByVal Stream As Stream) As String
+        Dim Sb As New StringBuilder
+        Do
+            Dim b As Integer = Stream.ReadByte()
+            If b < 0 Then Throw New EndOfStreamException()
+            If b = 10 Then Return Sb.ToString.TrimEnd(ChrW(13))
+            Sb.Append(ChrW(b))
+        Loop
+    End Function
+
+    ''' <summary>A final unmasked text frame.</summary>
+    Private Function EncodeFrame(ByVal Payload() As Byte) As Byte()
+        Dim Header As New List(Of Byte) From {&H81}
+        If Payload.Length < 126 Then
+            Header.Add(CByte(Payload.Length))
+        ElseIf Payload.Length < 65536 Then
+            Header.AddRange({126, CByte(Payload.Length >> 8), CByte(Payload.Length And &HFF)})
+        Else
+            Header.Add(127)
+            For Shift As Integer = 56 To 0 Step -8
+                Header.Add(CByte((CLng(Payload.Length) >> Shift) And &HFF))
+            Next
+        End If
+        Return Header.Concat(Payload).ToArray
+    End Function
+
+    ''' <summary>Prints each frame as its opcode name and payload, until the client closes.</summary>
+    Private Sub PrintFrames(ByVal Stream As Stream)
+        Do
+            Dim Head() As Byte = ReadExactly(Stream, 2)
+            Dim Len As Long = Head(1) And &H7F
+            If Len = 126 Then Len = ReadExactly(Stream, 2).Aggregate(0L, Function(a, b) a * 256 + b)
+            If Len = 127 Then Len = ReadExactly(Stream, 8).Aggregate(0L, Function(a, b) a * 256 + b)
+            Dim Mask() As Byte = If((Head(1) And &H80) <> 0, ReadExactly(Stream, 4), New Byte() {0, 0, 0, 0})
+            Dim Payload() As Byte = ReadExactly(Stream, CInt(Len))
+            For i As Integer = 0 To Payload.Length - 1
+                Payload(i) = Payload(i) Xor Mask(i Mod 4)
+            Next
+            Dim Name As String = "frame" & (Head(0) And &HF)
+            Select Case Head(0) And &HF
+                Case 1 : Name = "text"
+                Case 2 : Name = "binary"
+                Case 8 : Name = "close"
+                Case 9 : Name = "ping"
+                Case 10 : Name = "pong"
+            End Select
+            Console.WriteLine(Name & " " & Encoding.UTF8.GetString(Payload))
+        Loop
+    End Sub
+
+    Private Function ReadExactly(ByVal Stream As Stream, ByVal Count As Integer) As Byte()
+        Dim Buffer(Count - 1) As Byte
+        Dim Done As Integer = 0
+        Do While Done < Count
+            Dim n As Integer = Stream.Read(Buffer, Done, Count - Done)
+            If n <= 0 Then Throw New EndOfStreamException()
+            Done += n
+        Loop
+        Return Buffer
+    End Function
+
+End Module
