@@ -407,6 +407,7 @@ Partial Public Class Form1
 
     Private Sub TimerMaintenance30min_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerMaintenance10min.Tick
         UpdateListView()
+        If SSLs IsNot Nothing Then SSLs.CheckAllClients()
 
         'Lizenz Check
         If LizenzKey.Length > 12 Then

@@ -1,13 +1,5 @@
 Partial Public Class Form1
 
-    ' TODO HTTP and TLS servers: write StartHTTPServer and StartSSLServer and handle SSLs's events
-    Private Sub StartHTTPServer(ByVal Port As String)
-    End Sub
-
-    ' TODO HTTP and TLS servers: write StartHTTPServer and StartSSLServer and handle SSLs's events
-    Private Sub StartSSLServer()
-    End Sub
-
     ' TODO Divera: alarm polling, unit data and the socket link
     Private Function GETHTTPstring(ByVal URL As String, ByVal TimeoutMs As Integer) As String
         Return ""

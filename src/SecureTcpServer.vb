@@ -279,8 +279,10 @@ oErr:
         End Sub
 
         ''' <summary>
-        ''' Sends one queued buffer per call. WriteCallback calls this again, so the chain runs
-        ''' until the queue is empty and then clears sendingData.
+        ''' Sends one queued buffer per call and calls itself again, so the chain runs until the
+        ''' queue is empty and then clears sendingData. The write is synchronous: under Mono a
+        ''' BeginWrite waits for the pending BeginRead, and a Disconnect right after sending would
+        ''' cut the answer short.
         ''' </summary>
         Private Sub Write(ByVal sslStream As SslStream)
             Dim writeItem As Byte() = Nothing
@@ -288,7 +290,8 @@ oErr:
 
                 If writePendingData.Count > 0 AndAlso writePendingData.TryDequeue(writeItem) Then
                     If sslStream.CanWrite Then
-                        sslStream.BeginWrite(writeItem, 0, writeItem.Length, AddressOf WriteCallback, sslStream)
+                        sslStream.Write(writeItem, 0, writeItem.Length)
+                        Write(sslStream)
                     End If
                 Else
                     SyncLock writePendingData
@@ -297,7 +300,7 @@ oErr:
                 End If
 
             Catch ex As Exception
-                ' A failed BeginWrite ends the chain and closes the connection.
+                ' A failed write ends the chain and closes the connection.
                 If DebugMode Then
                     If Not ex.InnerException Is Nothing Then
                         ErrLogWrite("Errbeginwr:" & ex.Message & "/" & ex.InnerException.Message)
@@ -313,18 +316,6 @@ oErr:
         End Sub
 
 
-        ''' <summary>
-        ''' EndWrite errors are swallowed, and the chain goes on with the next queued buffer.
-        ''' </summary>
-        Private Sub WriteCallback(ByVal ar As IAsyncResult)
-            Dim mSslStream As SslStream = DirectCast(ar.AsyncState, SslStream)
-            Try
-                mSslStream.EndWrite(ar)
-            Catch
-
-            End Try
-            Write(mSslStream)
-        End Sub
 
 
         ''' <summary>
@@ -753,6 +744,8 @@ oErr:
             If Socket.OSSupportsIPv6 AndAlso ((Me.listenerV6 Is Nothing)) Then
                 Dim localEndPoint2 As IPEndPoint = New IPEndPoint(IPAddress.IPv6Any, listenPort)
                 Me.listenerV6 = New TcpListener(localEndPoint2)
+                ' On Linux an IPv6 socket also takes the IPv4 port unless it is IPv6-only.
+                listenerV6.Server.SetSocketOption(SocketOptionLevel.IPv6, SocketOptionName.IPv6Only, True)
                 listenerV6.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)
                 SetKeepAlive(listenerV6.Server, 109000, 2000)
             End If
