@@ -715,6 +715,16 @@ Partial Public Class Form1
         Catch ex As Exception
             ErrLogWrite("UpstrTimerConnTCServer:" & ex.ToString)
         End Try
+        Try
+            ' The Divera socket reconnects as at the start, at most once a minute.
+            If SSLCLURL <> "" And SSLCLJWTURL <> "" AndAlso Not SSLCl.IsConnected AndAlso Now.Subtract(SSLClConnectionStart).TotalSeconds > 60 Then
+                SSLClConnectionStart = Now
+                SSLCl = New TCPClientSSL
+                SSLCl.Connect(SSLCLURL, 443)
+            End If
+        Catch ex As Exception
+            ErrLogWrite("UpstrTimerConnSSLCl:" & ex.ToString)
+        End Try
 
     End Sub
 End Class

@@ -99,6 +99,8 @@ Partial Public Class Form1
                 End
             End If
 
+            ' Set before loading: LoadConfig reads the file's time and may rewrite it.
+            FileNameConfigFull = ConfigFile
             LoadConfig(ConfigFile)
 
             If My.Computer.FileSystem.FileExists("FMS.csv") Then
@@ -107,7 +109,6 @@ Partial Public Class Form1
                 LoadFMS("FMS.txt")
             End If
 
-            FileNameConfigFull = ConfigFile
 
             If My.Settings.ProgrammErsterStart.Year = 1999 And My.Settings.ProgrammErsterStart.Day = 31 Then
                 My.Settings.ProgrammErsterStart = Now
@@ -240,6 +241,7 @@ Partial Public Class Form1
 
             'Neuen JWT-Key holen
             If SSLCLURL <> "" And SSLCLJWTURL <> "" Then
+                TimerUpstreamConn.Enabled = True
                 If SSLCLJWT = "" Or Now.AddDays(1) > SSLCLJWTexp Then
                     Dim OrganizeAccount As String = GETHTTPstring(SSLCLJWTURL, 3000)
                     If OrganizeAccount.Contains("""data""") And OrganizeAccount.Contains("""jwt""") Then

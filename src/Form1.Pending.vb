@@ -1,22 +1,5 @@
 Partial Public Class Form1
 
-    ' TODO Divera: alarm polling, unit data and the socket link
-    Private Function GETHTTPstring(ByVal URL As String, ByVal TimeoutMs As Integer) As String
-        Return ""
-    End Function
-
-    ' TODO Divera: alarm polling, unit data and the socket link
-    Private Sub GetDiveraEinsatz(ByVal DiveraKey As String, ByVal GruppeID As String)
-    End Sub
-
-    ' TODO Divera: alarm polling, unit data and the socket link
-    Private Sub GetDiveraAllData(ByVal DiveraKey As String)
-    End Sub
-
-    ' TODO Divera: alarm polling, unit data and the socket link
-    Private Sub ProcDiveraEinsatzDataLast(ByVal S As String, ByVal URL As String, ByVal GrPri As String, ByVal GrRW As String, ByVal GrRO As String)
-    End Sub
-
     ' TODO FeuerSoftware and eMonitor polling, XML folder import and auto file
     Private Sub GetFeuerSoftwareEinsatz()
     End Sub

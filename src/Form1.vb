@@ -206,12 +206,20 @@ Partial Public Class Form1
         ' Credentials go into the query only when both user and password are set and the
         ' key is shorter than 10 characters; otherwise the bare path is requested.
         If TCServerUserName <> "" And TCServerPasswort <> "" And TCServerKey.Length < 10 Then aSndstr = "/live.json?user=" & TCServerUserName & "&pw=" & TCServerPasswort
-        Dim sndstr As String = "GET " & aSndstr & " HTTP/1.1" & vbCrLf & "User-Agent: e:LION Server v" & My.Application.Info.Version.Major.ToString & "." & My.Application.Info.Version.Minor.ToString & "." & My.Application.Info.Version.Build.ToString & vbCrLf
+        Dim sndstr As String = ""
         If TCServerKey <> "" Then
             ' A non-empty key is sent as a cookie whether or not credentials also went
             ' into the query.
             sndstr &= "Cookie: UserKey=" & TCServerKey & vbCrLf
         End If
+        Return UpgradeRequest(aSndstr, sndstr)
+    End Function
+
+    ''' <summary>
+    ''' A WebSocket upgrade request for Target with the extra header lines Headers.
+    ''' </summary>
+    Private Function UpgradeRequest(ByVal Target As String, ByVal Headers As String) As String
+        Dim sndstr As String = "GET " & Target & " HTTP/1.1" & vbCrLf & "User-Agent: e:LION Server v" & My.Application.Info.Version.Major.ToString & "." & My.Application.Info.Version.Minor.ToString & "." & My.Application.Info.Version.Build.ToString & vbCrLf & Headers
         ' The same fixed key is sent on every connect; the reply is recognised only by the
         ' presence of the Accept header, not its value. The empty line ends the headers.
         sndstr &= "Sec-WebSocket-Version: 13" & vbCrLf & "Sec-WebSocket-Key: 9NjxsMu8zUgv+vz8QjJXaQ==" & vbCrLf &

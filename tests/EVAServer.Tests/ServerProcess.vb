@@ -14,6 +14,8 @@ Public Class ChildProcess
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "eva" & Guid.NewGuid.ToString("N"))
     Protected Proc As Process
     Protected ReadOnly Output As New StringBuilder
+    ''' <summary>Environment variables for the process, beside the locale and MONO_IOMAP.</summary>
+    Public ReadOnly Env As New Dictionary(Of String, String)
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
@@ -38,6 +40,9 @@ Public Class ChildProcess
             .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
         psi.EnvironmentVariables("LANG") = "de_DE.ISO-8859-1"
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        For Each v In Env
+            psi.EnvironmentVariables(v.Key) = v.Value
+        Next
         Output.Clear()
         Proc = New Process With {.StartInfo = psi}
         AddHandler Proc.OutputDataReceived, Sub(o, e) AddOutput(e.Data)
@@ -73,6 +78,7 @@ Public Class ChildProcess
     End Sub
 
     Public Sub WriteFile(ByVal Name As String, ByVal Content As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Dir, Name)))
         File.WriteAllText(Path.Combine(Dir, Name), Content.Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf), Latin1)
     End Sub
 
