@@ -8,7 +8,7 @@ Module Program
 
     Function Main(ByVal Args() As String) As Integer
         If Args.Length < 2 Then
-            Console.Error.WriteLine("usage: stubs.exe fms|tetra|ws PORT [FILE] [PFX [PASSWORD]] | web PORT DATADIR [PFX [PASSWORD]]")
+            Console.Error.WriteLine("usage: stubs.exe fms|tetra|ws PORT [FILE] [PFX [PASSWORD]] | web PORT DATADIR [PFX [PASSWORD]] | smtp PORT DIR")
             Return 2
         End If
         Dim Port As Integer = CInt(Args(1))
@@ -17,6 +17,7 @@ Module Program
             Case "fms" : FmsDecoder.Run(Port, Rest)
             Case "tetra", "ws" : WebSocketServer.Run(Port, Rest)
             Case "web" : WebServer.Run(Port, Rest)
+            Case "smtp" : SmtpServer.Run(Port, Rest)
             Case Else
                 Console.Error.WriteLine("unknown mode " & Args(0))
                 Return 2
