@@ -52,4 +52,34 @@ Module Program
         t.Start()
     End Sub
 
+    ''' <summary>Count bytes of the stream; throws at its end.</summary>
+    Public Function ReadBytes(ByVal Stream As Stream, ByVal Count As Integer) As Byte()
+        Dim Buffer(Count - 1) As Byte
+        Dim Done As Integer = 0
+        Do While Done < Count
+            Dim n As Integer = Stream.Read(Buffer, Done, Count - Done)
+            If n <= 0 Then Throw New EndOfStreamException()
+            Done += n
+        Loop
+        Return Buffer
+    End Function
+
+    ''' <summary>The request line and header lines, up to the empty line.</summary>
+    Public Function ReadHead(ByVal Stream As Stream) As List(Of String)
+        Dim Lines As New List(Of String)
+        Dim Sb As New StringBuilder
+        Do
+            Dim b As Integer = Stream.ReadByte()
+            If b < 0 Then Throw New EndOfStreamException()
+            If b <> 10 Then
+                Sb.Append(ChrW(b))
+                Continue Do
+            End If
+            Dim l As String = Sb.ToString.TrimEnd(ChrW(13))
+            Sb.Clear()
+            If l = "" Then Return Lines
+            Lines.Add(l)
+        Loop
+    End Function
+
 End Module

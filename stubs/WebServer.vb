@@ -74,38 +74,9 @@ Module WebServer
         End Try
     End Sub
 
-    ''' <summary>The request line and header lines, up to the empty line.</summary>
-    Private Function ReadHead(ByVal Stream As Stream) As List(Of String)
-        Dim Lines As New List(Of String)
-        Dim Sb As New StringBuilder
-        Do
-            Dim b As Integer = Stream.ReadByte()
-            If b < 0 Then Throw New EndOfStreamException()
-            If b <> 10 Then
-                Sb.Append(ChrW(b))
-                Continue Do
-            End If
-            Dim l As String = Sb.ToString.TrimEnd(ChrW(13))
-            Sb.Clear()
-            If l = "" Then Return Lines
-            Lines.Add(l)
-        Loop
-    End Function
-
     Private Function HeaderValue(ByVal Head As List(Of String), ByVal Name As String) As String
         Dim l As String = Head.FirstOrDefault(Function(h) h.StartsWith(Name & ":", StringComparison.OrdinalIgnoreCase))
         Return If(l Is Nothing, "", l.Substring(Name.Length + 1).Trim)
-    End Function
-
-    Private Function ReadBytes(ByVal Stream As Stream, ByVal Count As Integer) As Byte()
-        Dim Buffer(Count - 1) As Byte
-        Dim Done As Integer = 0
-        Do While Done < Count
-            Dim n As Integer = Stream.Read(Buffer, Done, Count - Done)
-            If n <= 0 Then Exit Do
-            Done += n
-        Loop
-        Return Buffer
     End Function
 
     ''' <summary>A status line and, unless Content is Nothing, the body with its length.</summary>

@@ -41,14 +41,11 @@ Module WebSocketServer
             Ssl.AuthenticateAsServer(Cert)
             Stream = Ssl
         End If
-        ' The upgrade request: header lines up to the empty line.
         Dim Key As String = ""
-        Dim Line As String = ReadHeaderLine(Stream)
-        Do While Line <> ""
+        For Each Line As String In ReadHead(Stream)
             Console.WriteLine(Line)
             If Line.StartsWith("Sec-WebSocket-Key:", StringComparison.OrdinalIgnoreCase) Then Key = Line.Substring(18).Trim
-            Line = ReadHeaderLine(Stream)
-        Loop
+        Next
         Dim Accept As String = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(Key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
         Dim Reply() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf &
                                                      "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & Accept & vbCrLf & vbCrLf)
@@ -74,16 +71,6 @@ Module WebSocketServer
         PrintFrames(Stream)
     End Sub
 
-    Private Function ReadHeaderLine(ByVal Stream As Stream) As String
-        Dim Sb As New StringBuilder
-        Do
-            Dim b As Integer = Stream.ReadByte()
-            If b < 0 Then Throw New EndOfStreamException()
-            If b = 10 Then Return Sb.ToString.TrimEnd(ChrW(13))
-            Sb.Append(ChrW(b))
-        Loop
-    End Function
-
     ''' <summary>A final unmasked text frame.</summary>
     Private Function EncodeFrame(ByVal Payload() As Byte) As Byte()
         Dim Header As New List(Of Byte) From {&H81}
@@ -103,12 +90,12 @@ Module WebSocketServer
     ''' <summary>Prints each frame as its opcode name and payload, until the client closes.</summary>
     Private Sub PrintFrames(ByVal Stream As Stream)
         Do
-            Dim Head() As Byte = ReadExactly(Stream, 2)
+            Dim Head() As Byte = ReadBytes(Stream, 2)
             Dim Len As Long = Head(1) And &H7F
-            If Len = 126 Then Len = ReadExactly(Stream, 2).Aggregate(0L, Function(a, b) a * 256 + b)
-            If Len = 127 Then Len = ReadExactly(Stream, 8).Aggregate(0L, Function(a, b) a * 256 + b)
-            Dim Mask() As Byte = If((Head(1) And &H80) <> 0, ReadExactly(Stream, 4), New Byte() {0, 0, 0, 0})
-            Dim Payload() As Byte = ReadExactly(Stream, CInt(Len))
+            If Len = 126 Then Len = ReadBytes(Stream, 2).Aggregate(0L, Function(a, b) a * 256 + b)
+            If Len = 127 Then Len = ReadBytes(Stream, 8).Aggregate(0L, Function(a, b) a * 256 + b)
+            Dim Mask() As Byte = If((Head(1) And &H80) <> 0, ReadBytes(Stream, 4), New Byte() {0, 0, 0, 0})
+            Dim Payload() As Byte = ReadBytes(Stream, CInt(Len))
             For i As Integer = 0 To Payload.Length - 1
                 Payload(i) = Payload(i) Xor Mask(i Mod 4)
             Next
@@ -123,16 +110,5 @@ Module WebSocketServer
             Console.WriteLine(Name & " " & Encoding.UTF8.GetString(Payload))
         Loop
     End Sub
-
-    Private Function ReadExactly(ByVal Stream As Stream, ByVal Count As Integer) As Byte()
-        Dim Buffer(Count - 1) As Byte
-        Dim Done As Integer = 0
-        Do While Done < Count
-            Dim n As Integer = Stream.Read(Buffer, Done, Count - Done)
-            If n <= 0 Then Throw New EndOfStreamException()
-            Done += n
-        Loop
-        Return Buffer
-    End Function
 
 End Module

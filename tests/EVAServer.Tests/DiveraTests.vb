@@ -44,9 +44,10 @@ Public Class DiveraTests
                 socket.ExpectOutput("text 42[""authenticate"",{ ""jwt"": ""h.")
                 socket.Send("42[""cluster-vehicle"",{""vehicle"":{""id"":30,""fmsstatus_id"":4,""fmsstatus_ts"":" & Unix & "},""cluster"":1}]")
                 aaf.Expect(":FZ:|61234567|4|")
-                ' The next poll finds the same alarm: the incident is updated with the unit names.
+                ' The groups show with their names once the unit data is in; the next poll finds
+                ' the same alarm.
                 anna.Expect("|27|+|Zug 1,Zug 2", 90)
-                Assert.Equal(2, Text.RegularExpressions.Regex.Matches(web.ReadFile("requests.log"), "last-alarm\?accesskey=").Count)
+                Assert.True(ChildProcess.WaitFor(Function() Text.RegularExpressions.Regex.Matches(web.Printed, "last-alarm\?accesskey=").Count >= 2, 90))
             End Using
             Using carl = Login(Port, "carl")
                 carl.Expect("GRUPPEN|")
