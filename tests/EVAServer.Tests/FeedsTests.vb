@@ -58,7 +58,7 @@ Public Class FeedsTests
                               "<Stichwort>B1</Stichwort>" & vbLf & "<Einsatzart>Kleinbrand</Einsatzart>" & vbLf & "<Ort>Musterstadt</Ort>" & vbLf &
                               "<Strasse>Am Markt</Strasse>" & vbLf & "<Hausnummer>1</Hausnummer>" & vbLf & "</Einsatz>" & vbLf)
                 aaf.Expect(":EC:|", 40)
-                Assert.False(File.Exists(Path.Combine(srv.Dir, "xml", "alarm.xml")))
+                Assert.True(ChildProcess.WaitFor(Function() Not File.Exists(Path.Combine(srv.Dir, "xml", "alarm.xml"))))
             End Using
             Dim EID As String = Now.ToString("yyyyMMddHHmmss") & "AU"
             srv.WriteFile("auto.eva", ClientServerTests.Line(EID, "LST", "16", Now.ToString("dd.MM.yy HH:mm:ss")) & vbLf & ClientServerTests.Line(EID, "LST", "15", "TH Tür öffnen") & vbLf)
