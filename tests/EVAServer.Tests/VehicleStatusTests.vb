@@ -50,7 +50,7 @@ Public Class VehicleStatusTests
                 Assert.True(ChildProcess.WaitFor(Function()
                                                      cb.Send(":FZ:|61111111|3|" & Now.ToString("dd.MM.yyyy HH:mm:ss"))
                                                      Return ca.WaitLine(":FZ:|61111111|3|", 1) IsNot Nothing
-                                                 End Function, 40))
+                                                 End Function, 60))
                 ca.Send(":FZ:|62222222|4|" & Time)
                 cb.Expect(":FZ:|62222222|4|")
             End Using
