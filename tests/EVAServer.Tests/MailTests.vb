@@ -59,7 +59,9 @@ Public Class MailTests
                 web.ExpectOutput("GET api.telegram.org/bot123456789:abcdefghijklmnopqrstuvw/sendMessage?chat_id=-100200300&text=")
                 Assert.Contains("Feuer", web.ReadFile("requests.log"))
             End Using
-            ' A new incident from a feed runs the actions.
+            ' A new incident from a feed runs the actions. The NBX notice goes only for an alarm
+            ' that is newer than the program's start, which has a one-second grain here.
+            Threading.Thread.Sleep(1100)
             Dim Req As Net.HttpWebRequest = CType(Net.WebRequest.Create("http://127.0.0.1:" & HttpPort & "/einsatz.json?user=web&pw=pw"), Net.HttpWebRequest)
             Req.Proxy = Nothing
             Req.Method = "POST"
