@@ -234,9 +234,10 @@ Partial Public Class Form1
         Try
             StatusLetzterTimestamp = Now
             ' A 7-digit number between 2000000 and 9000000, for example "2345678", that is not
-            ' itself a key is looked up as ISSI1..3 and replaced by that vehicle's FMS.
+            ' itself a key is looked up among the ISSIs of FMS.csv and replaced by that vehicle's FMS.
             If (FMS.Length = 7) And (Val(FMS) > 2000000) And (Val(FMS) < 9000000) Then
                 If Not (FMSColl.Contains(FMS)) Then
+                    FMS = EMtoFMS2(FMS)
                     For Each lFzge As FahrzeugClass In FMSColl
                         If (lFzge.ISSI1 = FMS) Or (lFzge.ISSI2 = FMS) Or (lFzge.ISSI3 = FMS) Then
                             FMS = lFzge.FMS

@@ -108,7 +108,7 @@ Partial Public Class Form1
                 einsatz.Alarmschleifen = einsatz.Alarmschleifen.TrimEnd(","c)
             End If
             If Not IsNothing(E.text) Then einsatz.Text = E.text
-            einsatz.Text = einsatz.Text.Replace("\n", "/")
+            einsatz.Text = einsatz.Text.Replace(vbCrLf, "/").Replace(vbLf, "/").Replace(vbCr, "/")
             einsatz.Text = DelimX(einsatz.Text.Trim)
             ' Removes slashes left at the ends once line breaks have become "/".
             einsatz.Text = einsatz.Text.Trim("/"c).Trim

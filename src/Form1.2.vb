@@ -167,7 +167,7 @@ Partial Public Class Form1
                         End If
                         If pRet = 4 And ClID <> "" Then
                             'Login --> Client in Liste neu o. eintragen
-                            If (UBound(aData) > 4) AndAlso CheckPassword(aData(5)) > 0 AndAlso (ConnectionCount < Lic.MaxConnections Or ConnectedClients.Contains(aData(2))) Then
+                            If (UBound(aData) > 4) AndAlso CheckPassword(aData(5)) > 0 AndAlso (ConnectionCount < Lic.MaxConnections Or ConnectedClients.Contains("#" & aData(2) & "#")) Then
                                 s.AuthorizeClient(ClID, SplitUserPassword(aData(5)))
                                 ClSetAuthorized(ClID, CheckPassword(aData(5)), SplitUserPassword(aData(5)), aData(1))
                                 Dim lUser2 As EDokuUserClass = GetUser(SplitUserPassword(aData(5)), True)

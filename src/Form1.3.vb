@@ -104,6 +104,7 @@ Partial Public Class Form1
             LoadConfig(ConfigFile)
 
             If My.Computer.FileSystem.FileExists("FMS.csv") Then
+                FileNameFMS = "FMS.csv"
                 LoadFMS("FMS.csv")
             Else
                 LoadFMS("FMS.txt")

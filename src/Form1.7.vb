@@ -326,7 +326,7 @@ Partial Public Class Form1
                     End If
                     ' Each authorised CLID is counted once, using the "#"-separated list.
                     ' Unauthorised clients are listed but not counted.
-                    If Cl.AuthLevel > 0 And Not ConnectedClients.Contains(Cl.CLID) Then
+                    If Cl.AuthLevel > 0 And Not ConnectedClients.Contains("#" & Cl.CLID & "#") Then
                         ConnectionCount += 1
                         ConnectedClients &= Cl.CLID & "#"
                     End If

@@ -356,6 +356,7 @@ Partial Public Class Form1
             If (FMS.Length = 7 AndAlso Val(FMS) > 1000000) And Val(FMS) < 9900000 Then
                 'Wir checken nur, wenn neue FMS
                 If Not FMScoll.Contains(FMS) Then
+                    FMS = EMtoFMS2(FMS)
                     For Each FZ As FahrzeugClass In FMScoll
                         If FZ.ISSI1 = FMS Or FZ.ISSI2 = FMS Or FZ.ISSI3 = FMS Then
                             FMS = FZ.FMS
@@ -475,6 +476,7 @@ Partial Public Class Form1
 
                 'Wir checken nur, wenn neue FMS
                 If Not FMScoll.Contains(FMS) Then
+                    FMS = EMtoFMS2(FMS)
                     For Each FZ As FahrzeugClass In FMScoll
                         If FZ.ISSI1 = FMS Or FZ.ISSI2 = FMS Or FZ.ISSI3 = FMS Then
                             FMS = FZ.FMS

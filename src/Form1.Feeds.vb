@@ -51,7 +51,9 @@ Partial Public Class Form1
             Dim Ort As String = XtractFirstLeer(XEinsatz, "<Ort>", "</Ort>").Trim
             Dim Strasse As String = (XtractFirstLeer(XEinsatz, "<Strasse>", "</Strasse>") & " " & XtractFirstLeer(XEinsatz, "<Hausnummer>", "</Hausnummer>")).Trim
             Dim Stichwort As String = XtractFirstLeer(XEinsatz, "<Stichwort>", "</Stichwort>").Trim
-            ' Without a number the reference is made of place, street and keyword, as ProcXML does.
+            ' A reference that is not a whole number gets an id of its own; without one the id is made
+            ' of place, street and keyword, as ProcXML does.
+            If Not IsNumber(Referenz) Then Referenz = Math.Abs(Referenz.GetHashCode).ToString
             If Val(Referenz) <= 0 Then Referenz = Math.Abs((Ort & "/" & Strasse & "/" & Stichwort).GetHashCode).ToString
             Dim E As New Divera_EinsatzV2 With {.id = CInt(Val(Referenz) Mod Integer.MaxValue), .title = Stichwort, .address = Strasse & ", " & Ort,
                 .text = XtractFirstLeer(XEinsatz, "<Zusatzinformationen>", "</Zusatzinformationen>").Trim}

@@ -2,7 +2,8 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Plain-text body of an incident report: the fields SendeEinsatzMail filled in and, per
-    ''' flag of MailOpt, the units, personnel and messages of the stored records and the reporter.
+    ''' flag of MailOpt, the units, personnel and undeleted messages of the stored records and the
+    ''' reporter.
     ''' </summary>
     Friend Function MailBodyFromEinsatz(ByVal EDMail As EDokuClass, ByVal MailOpt As MailOptionen) As String
         Dim Body As New System.Text.StringBuilder
@@ -32,7 +33,7 @@ Partial Public Class Form1
                 Dim P As PersonalWSclass = PaketZeileToPersonalWS(Zeile)
                 Personal.AppendLine("  " & P.Name & " (" & P.Einheit & If(P.Funktion <> "", ", " & P.Funktion, "") & ")")
             End If
-            If PE(3) = "51" And (MailOpt And MailOptionen.Meldungen) <> 0 Then
+            If PE(3) = "51" And (MailOpt And MailOptionen.Meldungen) <> 0 AndAlso Array.IndexOf(EDMail.Meldungen, "-" & PE(1) & Delimiter2 & PE(2) & Delimiter2 & PE(5)) < 0 Then
                 Dim M As MeldungWSclass = PaketZeileToMeldungWS(Zeile)
                 Meldungen.AppendLine("  " & PE(1) & " " & M.Sender & " > " & M.Empfaenger & ": " & M.Text)
             End If

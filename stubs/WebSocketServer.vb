@@ -5,11 +5,14 @@ Imports System.Security.Cryptography.X509Certificates
 ''' <summary>
 ''' Stand-in for the WebSocket servers the EVA server connects to as a client: the TETRA
 ''' control gateway (TETRACONTROLSERVER*, /live.json) and the Divera socket link (SSLCLURL).
-''' It takes one client, answers its upgrade request, then sends each given line as an
-''' unmasked text frame and prints the frames the client sends. With a PFX (name ending in
-''' .pfx, optionally followed by its password) it speaks TLS.
+''' It takes one client at a time, answers its upgrade request and prints the frames it sends;
+''' each given line goes as an unmasked text frame to the client connected then. With a PFX
+''' (name ending in .pfx, optionally followed by its password) it speaks TLS.
 ''' </summary>
 Module WebSocketServer
+
+    Private Current As Stream
+    Private ReadOnly WriteLock As New Object
 
     Sub Run(ByVal Port As Integer, ByVal Rest() As String)
         Dim Pfx As String = Rest.FirstOrDefault(Function(a) a.ToLower.EndsWith(".pfx"))
@@ -22,19 +25,42 @@ Module WebSocketServer
         Dim Listener As New TcpListener(IPAddress.Loopback, Port)
         Listener.Start()
         Console.WriteLine("listening " & Port)
+        Dim Sender As New Thread(Sub()
+                                     For Each l As String In InputLines(Rest)
+                                         Dim Frame() As Byte = EncodeFrame(Encoding.UTF8.GetBytes(l))
+                                         Do
+                                             SyncLock WriteLock
+                                                 Try
+                                                     If Current IsNot Nothing Then
+                                                         Current.Write(Frame, 0, Frame.Length)
+                                                         Current.Flush()
+                                                         Exit Do
+                                                     End If
+                                                 Catch
+                                                     Current = Nothing
+                                                 End Try
+                                             End SyncLock
+                                             Thread.Sleep(100)
+                                         Loop
+                                     Next
+                                 End Sub) With {.IsBackground = True}
+        Sender.Start()
         Do
             Using Client As TcpClient = Listener.AcceptTcpClient()
                 Try
-                    Serve(Client, Cert, Rest)
+                    Serve(Client, Cert)
                 Catch ex As Exception
                     Console.WriteLine("error " & ex.Message)
                 End Try
+                SyncLock WriteLock
+                    Current = Nothing
+                End SyncLock
                 Console.WriteLine("<closed>")
             End Using
         Loop
     End Sub
 
-    Private Sub Serve(ByVal Client As TcpClient, ByVal Cert As X509Certificate2, ByVal Rest() As String)
+    Private Sub Serve(ByVal Client As TcpClient, ByVal Cert As X509Certificate2)
         Dim Stream As Stream = Client.GetStream()
         If Cert IsNot Nothing Then
             Dim Ssl As New SslStream(Stream)
@@ -49,25 +75,12 @@ Module WebSocketServer
         Dim Accept As String = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(Key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
         Dim Reply() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf &
                                                      "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & Accept & vbCrLf & vbCrLf)
-        Dim WriteLock As New Object
         SyncLock WriteLock
             Stream.Write(Reply, 0, Reply.Length)
             Stream.Flush()
+            Current = Stream
         End SyncLock
         Console.WriteLine("upgraded")
-        Dim Sender As New Thread(Sub()
-                                     Try
-                                         For Each l As String In InputLines(Rest)
-                                             Dim Frame() As Byte = EncodeFrame(Encoding.UTF8.GetBytes(l))
-                                             SyncLock WriteLock
-                                                 Stream.Write(Frame, 0, Frame.Length)
-                                                 Stream.Flush()
-                                             End SyncLock
-                                         Next
-                                     Catch
-                                     End Try
-                                 End Sub) With {.IsBackground = True}
-        Sender.Start()
         PrintFrames(Stream)
     End Sub
 

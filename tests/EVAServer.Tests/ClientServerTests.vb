@@ -35,13 +35,14 @@ Public Class ClientServerTests
                 stranger.Send(Line("X", "CL9", "99", "x"))
                 Assert.Contains("UNAUTHORIZED-PLSAUTH", stranger.Expect("UNAUTHORIZED"))
             End Using
-            ' The demo allows three connections: the fourth login is refused.
+            ' The demo allows three connections: the fourth login is refused, also for a client ID
+            ' that is part of a counted one.
             Dim Clients As New List(Of LineClient)
             For Each u In {"anna", "carl", "ben"}
                 Clients.Add(Login(Port, u))
                 Clients.Last.Expect("GRUPPEN|")
             Next
-            Using fourth = Login(Port, "anna", , "CL-4")
+            Using fourth = Login(Port, "anna", , "CL")
                 fourth.Expect("MAXCONN")
             End Using
             Clients.ForEach(Sub(c) c.Dispose())

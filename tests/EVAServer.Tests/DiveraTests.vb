@@ -11,7 +11,7 @@ Public Class DiveraTests
     ''' <summary>The web stand-in with the Divera replies and a token for the socket link.</summary>
     Public Shared Function WebStandIn(ByVal Port As Integer) As ChildProcess
         Dim Web As New ChildProcess("web " & Port & " . " & TetraControlTests.Pfx & " test")
-        Web.WriteFile("www.divera247.com/api/last-alarm", "{""success"":true,""data"":{""id"":555,""title"":""F2 Kaminbrand"",""text"":""Rauch"",""address"":""Lindenweg 7, Musterhausen"",""ts_create"":" & Unix & ",""group"":[11,12]},""ucr"":1}")
+        Web.WriteFile("www.divera247.com/api/last-alarm", "{""success"":true,""data"":{""id"":555,""title"":""F2 Kaminbrand"",""text"":""Rauch\nFlammen sichtbar"",""address"":""Lindenweg 7, Musterhausen"",""ts_create"":" & Unix & ",""group"":[11,12]},""ucr"":1}")
         Web.WriteFile("www.divera247.com/api/v2/pull/all", "{""success"":true,""data"":{""cluster"":{""group"":{""11"":{""name"":""Zug 1""},""12"":{""name"":""Zug 2""}}}}}")
         Dim Payload As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("{""exp"":" & (Unix + 3 * 86400) & "}")).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
         Web.WriteFile("127.0.0.1/jwt", "{""success"":true,""data"":{""jwt"":""h." & Payload & ".s""}}")
@@ -36,6 +36,7 @@ Public Class DiveraTests
             srv.Start(Port)
             Using anna = Login(Port, "anna"), aaf As New LineClient(AAFPort, "aafkey")
                 anna.Expect("F2 Kaminbrand")
+                anna.Expect("|14|+|Rauch/Flammen sichtbar")
                 ' The socket link: upgrade, open packet, authentication with the token, an event.
                 socket.ExpectOutput("GET /socket.io/?EIO=3&transport=websocket")
                 socket.ExpectOutput("upgraded")

@@ -21,9 +21,10 @@ Public Class FeedsTests
               srv As New ServerProcess(Config(Port) & "AAFLOCALPORT=" & AAFPort & vbLf & "KRYPTSTATUS=aafkey" & vbLf & "EDOKUXMLFILEGRPRI=FW1" & vbLf &
                                        "FEUERSOFTWAREKEY=fs-key-0123456789abcdefghij" & vbLf & "EMONITOR=FW1|FW1|http://127.0.0.1:" & WebPort & "/emonitor.xml" & vbLf & "XMLINTERVALL=20" & vbLf)
             web.WriteFile("connectapi.feuersoftware.com/interfaces/public/operation", "[{""Id"":9001,""Keyword"":""B2 PKW"",""Facts"":""PKW brennt"",""Start"":""" & DateTime.UtcNow.ToString("s") & "Z"",""Number"":""E-100"",""Address"":{""Street"":""Bahnhofstr"",""HouseNumber"":""3"",""City"":""Musterstadt""}}]")
-            web.WriteFile("127.0.0.1/emonitor.xml", "<?xml version=""1.0""?><Daten><Wartung>false</Wartung><Einsaetze><Einsatz><Referenz>12345</Referenz><Stichwort>F1 Tonne</Stichwort>" &
+            web.WriteFile("127.0.0.1/emonitor.xml", "<?xml version=""1.0""?><Daten><Wartung>false</Wartung><Einsaetze><Einsatz><Referenz>2412-0815</Referenz><Stichwort>F1 Tonne</Stichwort>" &
                           "<Ort>Musterdorf</Ort><Strasse>Kirchweg</Strasse><Hausnummer>2</Hausnummer><Datum>" & Now.ToString("dd.MM.yyyy") & "</Datum><Zeit>" & Now.ToString("HH:mm:ss") & "</Zeit>" &
-                          "<Einsatzmittel><Name>LF 1</Name><FMS>3</FMS><Status>3</Status><Zeit>" & Now.ToString("dd.MM.yyyy HH:mm:ss") & "</Zeit></Einsatzmittel></Einsatz></Einsaetze>" &
+                          "<Einsatzmittel><Name>LF 1</Name><FMS>3</FMS><Status>3</Status><Zeit>" & Now.ToString("dd.MM.yyyy HH:mm:ss") & "</Zeit></Einsatzmittel></Einsatz>" &
+                          "<Einsatz><Referenz>2412-0816</Referenz><Stichwort>H1 Oelspur</Stichwort><Ort>Musterdorf</Ort><Strasse>Feldweg</Strasse></Einsatz></Einsaetze>" &
                           "<Uebersicht><Einsatzmittel><Name>LF 2</Name><FMS>2</FMS><Status>2</Status><Zeit>" & Now.ToString("dd.MM.yyyy HH:mm:ss") & "</Zeit></Einsatzmittel></Uebersicht></Daten>")
             web.ExpectOutput("listening")
             srv.WriteFile("FMS.csv", "61234567;LF 1;Florian 1;Bem" & vbLf & "61234568;LF 2;Florian 2;Bem" & vbLf)
@@ -40,6 +41,7 @@ Public Class FeedsTests
             Assert.True(ChildProcess.WaitFor(Function() Text.RegularExpressions.Regex.Matches(web.Printed, "emonitor\.xml").Count >= 2, 60))
             Assert.Equal(1, Incidents(Port, "B2 PKW"))
             Assert.Equal(1, Incidents(Port, "F1 Tonne"))
+            Assert.Equal(1, Incidents(Port, "H1 Oelspur"))
         End Using
     End Sub
 

@@ -46,6 +46,8 @@ Public Class MailTests
                 anna.Send(Line(EID, "CL-anna", "11", "Musterstadt"))
                 anna.Send(Line(EID, "CL-anna", "42", "LF 1" & RS & "9" & RS & "A1" & RS & "61234567" & RS & "Angriff" & RS & "0"))
                 anna.Send(Line(EID, "CL-anna", "51", "M" & RS & "x" & RS & "ELW" & RS & "Alle" & RS & "Feuer aus"))
+                anna.Send(Line(EID, "CL-anna", "51", "M" & RS & "x" & RS & "ELW" & RS & "Alle" & RS & "Wasser marsch"))
+                anna.Send(Line(EID, "CL-anna", "51", "M" & RS & "x" & RS & "ELW" & RS & "Alle" & RS & "Wasser marsch").Replace("|+|", "|-|"))
                 anna.Expect("Feuer aus")
                 ' A report on request (type 8) to the given address.
                 anna.Send(Line(EID, "CL-anna", "08", "leiter@fw1.example"))
@@ -53,6 +55,7 @@ Public Class MailTests
                 For Each Part In {"B3 Scheunenbrand", "Musterstadt", "LF 1", "Feuer aus"}
                     Assert.Contains(Part, Report)
                 Next
+                Assert.DoesNotContain("Wasser marsch", Report)
                 ' The new incident's info mail to the group's info address.
                 Assert.Contains("B3 Scheunenbrand", Mail(smtp, "info@fw1.example"))
                 ' The chat line went to Telegram.

@@ -11,6 +11,7 @@ Public Class TetraControlTests
         Using gw As New ChildProcess("tetra " & TCPort & If(Tls, " " & Pfx & " test", "")),
               srv As New ServerProcess("SERVERPORT=" & Port & vbLf & "AAFLOCALPORT=" & AAFPort & vbLf & "KRYPTSTATUS=aafkey" & vbLf &
                                        "TETRACONTROLSERVERADDR=localhost" & vbLf & "TETRACONTROLSERVERPORT=" & TCPort & vbLf & If(Tls, "TETRACONTROLSERVERSSL=1" & vbLf, ""))
+            srv.WriteFile("FMS.csv", "61234567;LF 1;Florian 1;Bem" & If(Tls, ";;;;2345678", "") & vbLf)
             gw.ExpectOutput("listening")
             srv.Start(AAFPort)
             Using aaf As New LineClient(AAFPort, "aafkey")
@@ -21,6 +22,16 @@ Public Class TetraControlTests
                 Assert.Contains("MRT 1", aaf.Expect(":KA:"))
                 gw.Send("{""type"":""status"",""status"":""3"",""srcSSI"":""61234567"",""ts"":""\/Date(" & DateTimeOffset.UtcNow.ToUnixTimeMilliseconds & ")\/"",""radioID"":1}")
                 aaf.Expect(":FZ:|61234567|3|")
+                ' A radio's ISSI stands for its vehicle in FMS.csv; the plain run adds it while the
+                ' program runs, and the changed file is read again. A position of an unknown key
+                ' is only passed on; a status would make the ISSI a vehicle of its own.
+                If Not Tls Then srv.WriteFile("FMS.csv", "61234567;LF 1;Florian 1;Bem;;;;2345678" & vbLf)
+                Assert.True(ChildProcess.WaitFor(Function()
+                                                     gw.Send("{""type"":""pos"",""srcSSI"":""2345678"",""Lat"":50.1,""Lon"":8.6}")
+                                                     Return aaf.WaitLine(":FP:|61234567|8.6", 1) IsNot Nothing
+                                                 End Function, 70))
+                gw.Send("{""type"":""status"",""status"":""4"",""srcSSI"":""2345678"",""ts"":""\/Date(" & DateTimeOffset.UtcNow.ToUnixTimeMilliseconds & ")\/"",""radioID"":1}")
+                aaf.Expect(":FZ:|61234567|4|")
                 aaf.Lines.Clear()
                 gw.Stop()
                 Assert.DoesNotContain("MRT 1", aaf.Expect(":KA:"))

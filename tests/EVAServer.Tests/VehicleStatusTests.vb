@@ -27,11 +27,13 @@ Public Class VehicleStatusTests
                 wache.Expect(":FZ:|61234567|3|")
                 Assert.Empty(wache.Lines.Where(Function(l) l.Contains("71234567")))
             End Using
-            ' A new client gets the current states; a position query returns the stored ones.
+            ' A new client gets the current states and positions; a position query returns the
+            ' stored ones again.
             Using late As New LineClient(AAFPort, "aafkey")
                 late.Expect(":FZ:|61234567|3|")
-                late.Send(":FP:|?|300")
                 late.Expect(":FP:|61234567|8.5")
+                late.Send(":FP:|??|300|0")
+                Assert.True(ChildProcess.WaitFor(Function() late.Lines.ToArray.Count(Function(l) l.StartsWith(":FP:|61234567|8.5")) = 2))
             End Using
         End Using
     End Sub
