@@ -139,6 +139,8 @@ Public Class ServerProcess
                     End Using
                     Return
                 Catch ex As SocketException
+                    ' Waiting without a limit reads the exited program's output to its end.
+                    If Proc.HasExited Then Proc.WaitForExit()
                     If Proc.HasExited And Printed.Contains("Could not open display") And Attempt < 3 Then Exit Do
                     If Proc.HasExited Or Now > Until Then Throw New Exception("program did not listen on " & Port & ": " & Printed)
                     Thread.Sleep(300)
