@@ -80,7 +80,14 @@ Namespace TCPsck
             Catch
                 Return
             End Try
-            Dim ep As IPEndPoint = CType(tc.Client.RemoteEndPoint, IPEndPoint)
+            Dim ep As IPEndPoint
+            Try
+                ep = CType(tc.Client.RemoteEndPoint, IPEndPoint)
+            Catch
+                ' The peer reset the connection before it was taken.
+                tc.Close()
+                Return
+            End Try
             Dim c As New ListClientsEntry With {.IPAddress = ep.Address.ToString, .Port = ep.Port, .Client = tc}
             c.ID = c.IPAddress & ":" & c.Port
             tc.SendTimeout = 5000

@@ -15,6 +15,12 @@ Public Class VehicleStatusTests
         Dim Port As Integer = ChildProcess.FreePort(), AAFPort As Integer = ChildProcess.FreePort()
         Using srv As New ServerProcess(Config(Port, AAFPort, "UIDAAF=wache;^61" & vbLf))
             srv.Start(AAFPort)
+            ' Connections reset by their peer before the server takes them leave it running.
+            For i As Integer = 1 To 50
+                Dim r As New Net.Sockets.TcpClient("127.0.0.1", AAFPort)
+                r.LingerState = New Net.Sockets.LingerOption(True, 0)
+                r.Close()
+            Next
             Using sender As New LineClient(AAFPort, "aafkey"), all As New LineClient(AAFPort, "aafkey"), wache As New LineClient(AAFPort, "aafkey")
                 wache.Send(":ID:|wache")
                 Threading.Thread.Sleep(1000)
