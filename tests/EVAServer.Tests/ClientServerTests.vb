@@ -73,8 +73,12 @@ Public Class ClientServerTests
                 carl.Expect("Lage unter Kontrolle")
                 Using dora = Login(Port, "carl")
                     dora.Expect("B3 Wohnhausbrand" & RS & "Musterstadt")
-                    dora.Send(Line(EID, "CL-carl", "1", EID))
-                    dora.Expect("|11|+|Musterstadt")
+                    ' The login lets waiting requests in (DoEvents) before it ends by setting the
+                    ' client's incident to "Kein Einsatz"; the second request comes after that.
+                    For n As Integer = 1 To 2
+                        dora.Send(Line(EID, "CL-carl", "1", EID))
+                        Assert.True(ChildProcess.WaitFor(Function() dora.Lines.ToArray.Count(Function(l) l.Contains("|11|+|Musterstadt")) = n))
+                    Next
                 End Using
                 ' Peers on the same incident are told when a client leaves.
                 anna.Expect("|CL-carl|90|-|")
