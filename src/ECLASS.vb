@@ -85,34 +85,34 @@
         Set(value As String)
             ' The value goes into the first empty slot from 1 to 5 unless myAlleKennungen already
             ' contains it. When all five slots hold codes, the value is dropped without notice.
-            ' Contains matches substrings, so "12" counts as present once "123" is stored, and an
-            ' empty value is never stored because every string contains "".
-            If myAS1kennung = "" And Not myAlleKennungen.Contains(value) Then
+            ' Whole codes between "/" are compared, so "12" is stored beside "123"; an empty value
+            ' is never stored, as "//" is always found.
+            If myAS1kennung = "" And Not ("/" & myAlleKennungen & "/").Contains("/" & value & "/") Then
                 myAS1kennung = value
                 myAS1Text = GetKennungText(value)
                 myAlleKennungen = myAlleKennungen & "/" & value
                 ' CheckAS measures the age of the slot from this time.
                 myAS1Zeit = Now
             Else
-                If myAS2kennung = "" And Not myAlleKennungen.Contains(value) Then
+                If myAS2kennung = "" And Not ("/" & myAlleKennungen & "/").Contains("/" & value & "/") Then
                     myAS2kennung = value
                     myAS2Text = GetKennungText(value)
                     myAlleKennungen = myAlleKennungen & "/" & value
                     myAS2Zeit = Now
                 Else
-                    If myAS3kennung = "" And Not myAlleKennungen.Contains(value) Then
+                    If myAS3kennung = "" And Not ("/" & myAlleKennungen & "/").Contains("/" & value & "/") Then
                         myAS3kennung = value
                         myAS3Text = GetKennungText(value)
                         myAlleKennungen = myAlleKennungen & "/" & value
                         myAS3Zeit = Now
                     Else
-                        If myAS4kennung = "" And Not myAlleKennungen.Contains(value) Then
+                        If myAS4kennung = "" And Not ("/" & myAlleKennungen & "/").Contains("/" & value & "/") Then
                             myAS4kennung = value
                             myAS4Text = GetKennungText(value)
                             myAlleKennungen = myAlleKennungen & "/" & value
                             myAS4Zeit = Now
                         Else
-                            If myAS5kennung = "" And Not myAlleKennungen.Contains(value) Then
+                            If myAS5kennung = "" And Not ("/" & myAlleKennungen & "/").Contains("/" & value & "/") Then
                                 myAS5kennung = value
                                 myAS5Text = GetKennungText(value)
                                 myAlleKennungen = myAlleKennungen & "/" & value
@@ -307,10 +307,9 @@
         ' A slot older than MaxAlter loses code and text. Its time is not reset.
         If myAS1kennung <> "" Then
             If Now.Subtract(myAS1Zeit).TotalSeconds > MaxAlter Then
-                ' Replace removes every occurrence of the text, also inside longer codes, and
-                ' leaves the "/" behind: "/123/456" minus "123" gives "//456". The same code can
-                ' then be stored again by ASKennung.
-                myAlleKennungen = myAlleKennungen.Replace(myAS1kennung, "")   'alle verbrauchten raushämmern
+                ' Only the whole code and its "/" go: "/123/456" minus "123" gives "/456". The
+                ' same code can then be stored again by ASKennung.
+                myAlleKennungen = (myAlleKennungen & "/").Replace("/" & myAS1kennung & "/", "/").TrimEnd("/"c)   'alle verbrauchten raushämmern
                 myAS1kennung = ""
                 myAS1Text = ""
             End If
@@ -318,7 +317,7 @@
 
         If myAS2kennung <> "" Then
             If Now.Subtract(myAS2Zeit).TotalSeconds > MaxAlter Then
-                myAlleKennungen = myAlleKennungen.Replace(myAS2kennung, "")   'alle verbrauchten raushämmern
+                myAlleKennungen = (myAlleKennungen & "/").Replace("/" & myAS2kennung & "/", "/").TrimEnd("/"c)   'alle verbrauchten raushämmern
                 myAS2kennung = ""
                 myAS2Text = ""
             End If
@@ -326,7 +325,7 @@
 
         If myAS3kennung <> "" Then
             If Now.Subtract(myAS3Zeit).TotalSeconds > MaxAlter Then
-                myAlleKennungen = myAlleKennungen.Replace(myAS3kennung, "")   'alle verbrauchten raushämmern
+                myAlleKennungen = (myAlleKennungen & "/").Replace("/" & myAS3kennung & "/", "/").TrimEnd("/"c)   'alle verbrauchten raushämmern
                 myAS3kennung = ""
                 myAS3Text = ""
             End If
@@ -334,7 +333,7 @@
 
         If myAS4kennung <> "" Then
             If Now.Subtract(myAS4Zeit).TotalSeconds > MaxAlter Then
-                myAlleKennungen = myAlleKennungen.Replace(myAS4kennung, "")   'alle verbrauchten raushämmern
+                myAlleKennungen = (myAlleKennungen & "/").Replace("/" & myAS4kennung & "/", "/").TrimEnd("/"c)   'alle verbrauchten raushämmern
                 myAS4kennung = ""
                 myAS4Text = ""
             End If
@@ -342,7 +341,7 @@
 
         If myAS5kennung <> "" Then
             If Now.Subtract(myAS5Zeit).TotalSeconds > MaxAlter Then
-                myAlleKennungen = myAlleKennungen.Replace(myAS5kennung, "")   'alle verbrauchten raushämmern
+                myAlleKennungen = (myAlleKennungen & "/").Replace("/" & myAS5kennung & "/", "/").TrimEnd("/"c)   'alle verbrauchten raushämmern
                 myAS5kennung = ""
                 myAS5Text = ""
             End If
@@ -533,9 +532,9 @@ End Class
                 myFahrzg.Position.Y = Val(Parts(3))
                 myFahrzg.ZeitPosition = DateTime.Now        'Fallback falls keine Zeitinfo drin steckt
                 If UBound(Parts) >= 4 Then
-                    ' If the fifth field is missing, zero or negative, the arrival time set above
-                    ' is kept.
-                    If Val(Parts(4)) > 0 Then
+                    ' If the fifth field is missing or zero, the arrival time set above is kept.
+                    ' A local time's binary form is negative.
+                    If Val(Parts(4)) <> 0 Then
                         myFahrzg.ZeitPosition = DateTime.FromBinary(Val(Parts(4))).ToLocalTime
                     End If
                 End If

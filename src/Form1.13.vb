@@ -214,12 +214,11 @@ Partial Public Class Form1
                             End If
                         Next
                     Catch ex As Exception
+                        ErrLogWrite("ProxXMLeMonitorEinsatzEM: " + ex.ToString)
                     End Try
                 End If
             End If
         Catch ex As Exception
-            ' Errors in the slot search are swallowed inside the method and never reach this log;
-            ' the result is then "" unless a record was already written.
             ErrLogWrite("ProxXMLeMonitorEinsatzEM: " + ex.ToString)
         End Try
         Return ret

@@ -101,7 +101,7 @@ Partial Public Class Form1
             writer.Close()
             writer.Dispose()
         Catch ex As Exception
-
+            ErrLogWrite("eMonitorEinsatzExportToFile: " & ex.ToString)
         End Try
     End Sub
 
@@ -388,44 +388,44 @@ Partial Public Class Form1
                 writer.Close()
             End If
         Catch ex As Exception
-
+            ErrLogWrite("Fehler UpdateDiveracfg " & ex.ToString)
         End Try
     End Sub
 
 
     Public Sub AktionenAusfuehren(ByVal lEins As EinsatzClass)
         Try
-            Dim lAktionURL1 As String = AktionURL1.Replace("$ORT$", lEins.Ort).
-                Replace("$STR$", lEins.Strasse).
-                Replace("$HSNR$", lEins.Hausnummer).
-                Replace("$STRNR$", lEins.StrasseNummer).
-                Replace("$STWID$", lEins.StichwortID).
-                Replace("$STWTXT$", lEins.StichwortText).
-                Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
-            Dim lAktionURL2 As String = AktionURL2.Replace("$ORT$", lEins.Ort).
-                Replace("$STR$", lEins.Strasse).
-                Replace("$HSNR$", lEins.Hausnummer).
-                Replace("$STRNR$", lEins.StrasseNummer).
-                Replace("$STWID$", lEins.StichwortID).
-                Replace("$STWTXT$", lEins.StichwortText).
-                Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
-            Dim lAktionFile1 As String = AktionFile1.Replace("$ORT$", lEins.Ort).
-                Replace("$STR$", lEins.Strasse).
-                Replace("$HSNR$", lEins.Hausnummer).
-                Replace("$STRNR$", lEins.StrasseNummer).
-                Replace("$STWID$", lEins.StichwortID).
-                Replace("$STWTXT$", lEins.StichwortText).
-                Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
-            Dim lAktionFile2 As String = AktionFile2.Replace("$ORT$", lEins.Ort).
-                Replace("$STR$", lEins.Strasse).
-                Replace("$HSNR$", lEins.Hausnummer).
-                Replace("$STRNR$", lEins.StrasseNummer).
-                Replace("$STWID$", lEins.StichwortID).
-                Replace("$STWTXT$", lEins.StichwortText).
-                Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
+            Dim lAktionURL1 As String = AktionURL1.Replace("$ORT$", FixURL(lEins.Ort)).
+                Replace("$STR$", FixURL(lEins.Strasse)).
+                Replace("$HSNR$", FixURL(lEins.Hausnummer)).
+                Replace("$STRNR$", FixURL(lEins.StrasseNummer)).
+                Replace("$STWID$", FixURL(lEins.StichwortID)).
+                Replace("$STWTXT$", FixURL(lEins.StichwortText)).
+                Replace("$TEXT$", FixURL(lEins.Text)).Replace("$SOSI$", lEins.SoSi.ToString)
+            Dim lAktionURL2 As String = AktionURL2.Replace("$ORT$", FixURL(lEins.Ort)).
+                Replace("$STR$", FixURL(lEins.Strasse)).
+                Replace("$HSNR$", FixURL(lEins.Hausnummer)).
+                Replace("$STRNR$", FixURL(lEins.StrasseNummer)).
+                Replace("$STWID$", FixURL(lEins.StichwortID)).
+                Replace("$STWTXT$", FixURL(lEins.StichwortText)).
+                Replace("$TEXT$", FixURL(lEins.Text)).Replace("$SOSI$", lEins.SoSi.ToString)
+            Dim lAktionFile1 As String = AktionFile1.Replace("$ORT$", ArgQ(lEins.Ort)).
+                Replace("$STR$", ArgQ(lEins.Strasse)).
+                Replace("$HSNR$", ArgQ(lEins.Hausnummer)).
+                Replace("$STRNR$", ArgQ(lEins.StrasseNummer)).
+                Replace("$STWID$", ArgQ(lEins.StichwortID)).
+                Replace("$STWTXT$", ArgQ(lEins.StichwortText)).
+                Replace("$TEXT$", ArgQ(lEins.Text)).Replace("$SOSI$", lEins.SoSi.ToString)
+            Dim lAktionFile2 As String = AktionFile2.Replace("$ORT$", ArgQ(lEins.Ort)).
+                Replace("$STR$", ArgQ(lEins.Strasse)).
+                Replace("$HSNR$", ArgQ(lEins.Hausnummer)).
+                Replace("$STRNR$", ArgQ(lEins.StrasseNummer)).
+                Replace("$STWID$", ArgQ(lEins.StichwortID)).
+                Replace("$STWTXT$", ArgQ(lEins.StichwortText)).
+                Replace("$TEXT$", ArgQ(lEins.Text)).Replace("$SOSI$", lEins.SoSi.ToString)
 
-            If lAktionFile1.Trim <> "" Then System.Diagnostics.Process.Start(lAktionFile1)
-            If lAktionFile2.Trim <> "" Then System.Diagnostics.Process.Start(lAktionFile2)
+            If lAktionFile1.Trim <> "" Then AktionDateiStarten(AktionFile1, lAktionFile1)
+            If lAktionFile2.Trim <> "" Then AktionDateiStarten(AktionFile2, lAktionFile2)
             If lAktionURL1.Trim <> "" Then
                 If lAktionURL1.ToLower.StartsWith("http") Then GetURLAsync(lAktionURL1)
             End If
@@ -438,6 +438,29 @@ Partial Public Class Form1
         End Try
     End Sub
 
+
+    ''' <summary>
+    ''' Starts an action file. The program is the template's first word as configured (in quotes
+    ''' where it holds blanks, or the whole template where that is a file); the rest, with the
+    ''' incident's values filled in, each quoted as one argument, is handed to it as arguments.
+    ''' </summary>
+    Private Sub AktionDateiStarten(ByVal Vorlage As String, ByVal Befehl As String)
+        Dim p As Integer = If(Vorlage.StartsWith(""""), Vorlage.IndexOf("""", 1) + 1, Vorlage.IndexOf(" "))
+        If p <= 0 Or IO.File.Exists(Vorlage) Then p = Vorlage.Length
+        If Befehl.StartsWith(Vorlage.Substring(0, p)) Then
+            System.Diagnostics.Process.Start(Vorlage.Substring(0, p).Trim(""""c), Befehl.Substring(p).Trim)
+        Else
+            ErrLogWrite("Aktionausführen: Platzhalter im Programmnamen " & Vorlage)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Quotes a value as one command-line argument: backslashes before a quote or at the end are
+    ''' doubled and quotes escaped.
+    ''' </summary>
+    Private Function ArgQ(ByVal S As String) As String
+        Return """" & Regex.Replace(Regex.Replace(S & "", "(\\*)""", "$1$1\"""), "(\\+)$", "$1$1") & """"
+    End Function
 
     Public Sub SendeDiveraAlarm(ByVal EID As String, ByVal DiveraKeyAlarm As String)
         If Me.InvokeRequired Then
@@ -479,9 +502,9 @@ Partial Public Class Form1
 
                 Dim DiveraUrl As String =
                     "https://www.divera247.com/api/alarm?accesskey=" & DiveraKeyAlarm &
-                    "&type=" & URLfromTextDivera(ModGlobals.EinsatzAkt.StichwortText) &
-                    "&text=" & URLfromTextDivera(ModGlobals.EinsatzAkt.Text) &
-                    "&address=" & URLfromTextDivera(ModGlobals.EinsatzAkt.Ort & ", " & Trim(E.Strasse &
+                    "&type=" & URLfromTextDivera(E.StichwortText) &
+                    "&text=" & URLfromTextDivera(E.Text) &
+                    "&address=" & URLfromTextDivera(E.Ort & ", " & Trim(E.Strasse &
                                         " " & E.Hausnummer))
 
                 GetURLAsync(DiveraUrl)

@@ -274,6 +274,7 @@ Partial Public Class Form1
         If e.Error IsNot Nothing Then
             ErrLogWrite("SendeEinsatzMailCompleted" & Server & "-" & Status & ":" & e.Error.ToString)
         End If
+        smtp.Dispose()
     End Sub
 
 #End Region

@@ -149,7 +149,7 @@ Partial Public Class Form1
                 End If
             End If
         Catch ex As Exception
-
+            ErrLogWrite("TimerWDX3Client_Tick: " & ex.ToString)
         End Try
 
     End Sub
@@ -219,11 +219,11 @@ Partial Public Class Form1
             If ISSI = "" Then FSEinsatzEM.RadioID = F.Name
             ' Only timestamps after 2024 are sent, which skips default dates.
             If F.DateTimeS1.Year > 2024 Then FSEinsatzEM.Status1 = F.DateTimeS1.ToUniversalTime.ToString("s") & "Z"
-            If F.DateTimeS2.Year > 2024 Then FSEinsatzEM.Status1 = F.DateTimeS2.ToUniversalTime.ToString("s") & "Z"
-            If F.DateTimeS3.Year > 2024 Then FSEinsatzEM.Status1 = F.DateTimeS3.ToUniversalTime.ToString("s") & "Z"
-            If F.DateTimeS4.Year > 2024 Then FSEinsatzEM.Status1 = F.DateTimeS4.ToUniversalTime.ToString("s") & "Z"
-            If F.DateTimeS7.Year > 2024 Then FSEinsatzEM.Status1 = F.DateTimeS7.ToUniversalTime.ToString("s") & "Z"
-            If F.DateTimeS8.Year > 2024 Then FSEinsatzEM.Status1 = F.DateTimeS8.ToUniversalTime.ToString("s") & "Z"
+            If F.DateTimeS2.Year > 2024 Then FSEinsatzEM.Status2 = F.DateTimeS2.ToUniversalTime.ToString("s") & "Z"
+            If F.DateTimeS3.Year > 2024 Then FSEinsatzEM.Status3 = F.DateTimeS3.ToUniversalTime.ToString("s") & "Z"
+            If F.DateTimeS4.Year > 2024 Then FSEinsatzEM.Status4 = F.DateTimeS4.ToUniversalTime.ToString("s") & "Z"
+            If F.DateTimeS7.Year > 2024 Then FSEinsatzEM.Status7 = F.DateTimeS7.ToUniversalTime.ToString("s") & "Z"
+            If F.DateTimeS8.Year > 2024 Then FSEinsatzEM.Status8 = F.DateTimeS8.ToUniversalTime.ToString("s") & "Z"
             Dim Post As String = ToJSON(FSEinsatzEM)
             FeuerSoftSendDataPOST("/interfaces/public/operation/" & EID & "/assignment", FSkey, Post)
         Catch ex As Exception

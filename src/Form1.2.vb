@@ -181,7 +181,7 @@ Partial Public Class Form1
                                 End If
                                 Dim TMaxAlterOffen As Integer = TMaxAlter * 4
                                 If TMaxAlterOffen > 144 Then
-                                    TMaxAlterOffen = TMaxAlter
+                                    TMaxAlterOffen = 144
                                 End If
                                 ClListeUpdateMaxAlter(ClID, TMaxAlter)
                                 For eI As Integer = LBound(EListe) To UBound(EListe)

@@ -260,7 +260,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
-
+            ErrLogWrite("Form1_Load: " & ex.ToString)
         End Try
     End Sub
 #End Region
@@ -404,7 +404,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
-
+            ErrLogWrite("SendeEinsatzToMasterClients: " & ex.ToString)
         End Try
     End Sub
 

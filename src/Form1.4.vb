@@ -128,7 +128,7 @@ aryCall(i).tsStart.ToBinary.ToString & Delimiter & aryCall(i).tsEnd.ToBinary.ToS
                 End If
             End If
         Catch ex As Exception
-
+            ErrLogWrite("ProcDataTETRAcontrol: " & ex.ToString)
         End Try
 
     End Sub

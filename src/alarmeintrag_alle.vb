@@ -56,7 +56,7 @@ Public Class Divera_EinsatzItem
     Public Einsatz As Divera_EinsatzV2
 End Class
 Public Class Divera_EinsatzData
-    Public items As Divera_EinsatzItem
+    Public items As Dictionary(Of String, Divera_EinsatzV2)
     Public sorting As Integer()
 End Class
 Public Class Divera_EinsatzAll

@@ -31,8 +31,8 @@ Public Class MailTests
                                        "HTTPSERVERPORT=" & HttpPort & vbLf & "USER=web|pw|4|key1|FW1" & vbLf &
                                        "NBXURL1=http://127.0.0.1:" & WebPort & "/nbx?id=1" & vbLf & "AKTIONURL1=http://127.0.0.1:" & WebPort & "/aktion?ort=$ORT$" & vbLf)
             web.WriteFile("api.telegram.org/x", "")
-            File.WriteAllText(Path.Combine(srv.Dir, "aktion.sh"), "#!/bin/sh" & vbLf & "touch aktion-ran" & vbLf)
-            srv.WriteFile("server.cfg", srv.ReadFile("server.cfg") & "AKTIONFILE1=" & Path.Combine(srv.Dir, "aktion.sh") & vbLf)
+            File.WriteAllText(Path.Combine(srv.Dir, "aktion.sh"), "#!/bin/sh" & vbLf & "echo ""$1|$2"" > aktion-ran" & vbLf)
+            srv.WriteFile("server.cfg", srv.ReadFile("server.cfg") & "AKTIONFILE1=" & Path.Combine(srv.Dir, "aktion.sh") & " $ORT$ $STWTXT$" & vbLf)
             Process.Start("chmod", "+x " & Path.Combine(srv.Dir, "aktion.sh")).WaitForExit()
             srv.Env("http_proxy") = "http://127.0.0.1:" & WebPort
             smtp.ExpectOutput("listening")
@@ -73,7 +73,8 @@ Public Class MailTests
             Req.GetResponse.Close()
             web.ExpectOutput("GET 127.0.0.1/aktion?ort=Forstdorf")
             web.ExpectOutput("GET 127.0.0.1/nbx?id=1&gps=")
-            Assert.True(ChildProcess.WaitFor(Function() File.Exists(Path.Combine(srv.Dir, "aktion-ran"))))
+            ' The action file gets the incident's values as its arguments, one each.
+            Assert.True(ChildProcess.WaitFor(Function() File.ReadAllText(Path.Combine(srv.Dir, "aktion-ran")) = "Forstdorf|TH Baum" & vbLf))
         End Using
     End Sub
 
