@@ -122,7 +122,7 @@ Partial Public Class Form1
             UpdateClientListView()
 
         Catch ex As Exception
-
+            ErrLogWrite("sconAAF:" & ex.ToString)
         End Try
     End Sub
     Private Sub sdisAFF(Mess As String) Handles sAAF.ClientDisconnected

@@ -29,7 +29,7 @@ Partial Public Class Form1
     End Sub
 
     Public Sub UpstreamAAFConnectToServer(ByVal IPAddr As String, ByVal Port As Integer)
-        If IPAddr.Trim = "" Or Port < 1 Or Port > (65533) Then
+        If IPAddr.Trim = "" Or Port < 1 Or Port > (65535) Then
             Exit Sub
         End If
         UpstreamAAFcount = 0
@@ -72,9 +72,11 @@ Partial Public Class Form1
         Dim bc As Integer
         Try
             bc = UpstrTCl.GetStream.EndRead(ar)
-            ' Zero bytes means the remote side closed the stream. The read is not re-armed, so no
-            ' further data arrives on this client.
+            ' Zero bytes means the remote side closed the stream. The client is closed and cleared,
+            ' so the connect routine creates a new one.
             If bc < 1 Then
+                UpstrTCl.Close()
+                UpstrTCl = Nothing
                 Exit Sub
             End If
             args(0) = Encoding.Default.GetString(UpstrDataCl, 0, bc)
@@ -213,16 +215,15 @@ Partial Public Class Form1
             Application.DoEvents()
             StatusUpstrAAF(UpstreamAAFServerAddr & ":" & UpstreamAAFServerPort.ToString & " [" & UpstreamAAFcount.ToString & " seit " & UpstreamAAFServerConnectTime.ToString("dd.MM. HH:mm") & "]")
         Catch ex As Exception
+            ErrLogWrite("UpstreamAAFUpdateHistory:" & ex.ToString)
         End Try
     End Sub
 
     Private Sub UpstreamAAFDisconnectFromServer()
         Try
             If Not (UpstrTCl Is Nothing) Then
-                If UpstrTCl.Connected Then
-                    UpstrTCl.Close()
-                    UpstrTCl = Nothing
-                End If
+                UpstrTCl.Close()
+                UpstrTCl = Nothing
             End If
         Catch ex As Exception
         End Try

@@ -118,8 +118,13 @@ Partial Public Class Form1
             Dim intReceive As Integer
 
             intReceive = TCl.GetStream.EndRead(ar) ' Fertigstellen des asynchronen Lesevorgangs, die Bytes, die vom Server empfangen werden, werden gelesen
-            ' Zero bytes means the peer closed the stream; no further read is queued from here.
-            If intReceive < 1 Then Exit Sub
+            ' Zero bytes means the peer closed the stream; the client is closed and cleared, so the
+            ' next TimerCheckConnect tick reconnects.
+            If intReceive < 1 Then
+                TCl.Close()
+                TCl = Nothing
+                Exit Sub
+            End If
 
             Dim str(0) As Object
             str(0) = System.Text.Encoding.Default.GetString(DataCl, 0, intReceive) ' Wandeln der Bytes, die mit der Methode GetString() der Codierung um in eine Zeichenfolge
@@ -306,10 +311,10 @@ Partial Public Class Form1
                     ProcStatusFzg(F, Status)
                     If Status = 10 AndAlso UBound(S2) >= 11 Then
                         If S2(11).Contains("F_GPSINFO") Then
-                            ' The GPS prefix is removed and apostrophes become spaces before the
-                            ' hex is decoded.
+                            ' The GPS prefix is removed and apostrophes become spaces, trimmed at
+                            ' the ends, before the hex is decoded.
                             KurzText = Trim(Strings.Replace(S2(11), "EGLOF_GPSINFO : ", ""))
-                            If KurzText.Contains("'") Then KurzText = Strings.Replace(KurzText, "'", " ")
+                            If KurzText.Contains("'") Then KurzText = Trim(Strings.Replace(KurzText, "'", " "))
                             ProcGPSStatus(F, KurzText)
                         End If
                     End If
@@ -532,6 +537,7 @@ Partial Public Class Form1
                     If Status = 2 Then FZs.Status2Zeit = Zeit
                     If Status = 3 Then FZs.Status3Zeit = Zeit
                     If Status = 4 Then FZs.Status4Zeit = Zeit
+                    If Status = 6 Then FZs.Status6Zeit = Zeit
                     If Status = 7 Then FZs.Status7Zeit = Zeit
                     If Status = 8 Then FZs.Status8Zeit = Zeit
 
@@ -547,6 +553,7 @@ Partial Public Class Form1
                 If Status = 2 Then FZs.Status2Zeit = Zeit
                 If Status = 3 Then FZs.Status3Zeit = Zeit
                 If Status = 4 Then FZs.Status4Zeit = Zeit
+                If Status = 6 Then FZs.Status6Zeit = Zeit
                 If Status = 7 Then FZs.Status7Zeit = Zeit
                 If Status = 8 Then FZs.Status8Zeit = Zeit
 
@@ -559,10 +566,11 @@ Partial Public Class Form1
                 If SendeFMS > 0 AndAlso AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0 Then sAAF.SendToAllClientsFiltered(Encrypt(FZs.FahrzeugClass2String(FZs, Delimiter) & vbCrLf, AAFServerKey), FZs.FMS)
                 If SendeFMS > 0 Then UpstreamAAFSendData(Encrypt(FZs.FahrzeugClass2String(FZs, Delimiter) & vbCrLf, AAFUpstreamServerKey))
             End If
-            ' Any exception, including one from saving, is swallowed; a report can be partly
+            ' Any exception, including one from saving, is logged; a report can be partly
             ' applied.
             SaveFzgStatus()
         Catch ex As Exception
+            ErrLogWrite("SetStatus:" & ex.ToString)
         End Try
     End Sub
 

@@ -537,8 +537,7 @@ Public Class TCPClientSSL
         Catch ex As Exception
             ' при исключении сетевого уровня, считаем, что клиент отключен от сервера
             IsConnected = False
-            ' Exceptions here close the streams without raising Disconnected, so IsConnected
-            ' is the only sign the caller gets.
+            ' Exceptions here close the streams and raise Disconnected, as a closed stream does.
             Try
                 If Not IsNothing(sslStream) Then
                     sslStream.Close()
@@ -547,6 +546,7 @@ Public Class TCPClientSSL
                 If Not IsNothing(Client) Then
                     Client.Close()
                 End If
+                RaiseEvent Disconnected(ex.Message)
             Catch ex2 As Exception
             End Try
 

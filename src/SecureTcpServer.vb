@@ -211,9 +211,8 @@ oErr:
             ' Computed once at connect. If the endpoint cannot be read, the getters already
             ' disconnect the client here.
             cIDIPPort = IPAddress & ":" & Port
-            ' This replaces the case-insensitive Header from the field initializer with one using
-            ' the default, case-sensitive comparer.
-            Header = New System.Collections.Generic.Dictionary(Of String, String)
+            ' A fresh header table, case-insensitive like the one of the field initializer.
+            Header = New System.Collections.Generic.Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             TimeStampConnect = Now
             ' Disconnected is wired before the handshake, while DataArrived is wired only once
             ' authentication succeeds.
@@ -292,6 +291,10 @@ oErr:
                     If sslStream.CanWrite Then
                         sslStream.Write(writeItem, 0, writeItem.Length)
                         Write(sslStream)
+                    Else
+                        SyncLock writePendingData
+                            sendingData = False
+                        End SyncLock
                     End If
                 Else
                     SyncLock writePendingData
@@ -705,12 +708,14 @@ oErr:
 
         RemoveHandler Client.Disconnected, AddressOf ClientDisconnect
         RemoveHandler Client.DataArrived, AddressOf ClientDataArrived
-        If ClientList.Contains(Client) Then ' Wenn der Eintrag noch in der Liste vorhanden ist
-            Try
-                ClientList.Remove(Client)
-            Catch
-            End Try
-        End If
+        SyncLock ClientList
+            If ClientList.Contains(Client) Then ' Wenn der Eintrag noch in der Liste vorhanden ist
+                Try
+                    ClientList.Remove(Client)
+                Catch
+                End Try
+            End If
+        End SyncLock
 
         Try
             RaiseEvent ClientDisconnected(Client)
@@ -819,7 +824,9 @@ oErr:
                     AddHandler Client.DataArrived, AddressOf ClientDataArrived
                     ' Added and announced only after a successful handshake. ClientConnected
                     ' receives an "ip:port" string, not the client.
-                    ClientList.Add(Client)
+                    SyncLock ClientList
+                        ClientList.Add(Client)
+                    End SyncLock
                     Try
                         RaiseEvent ClientConnected(Client.IPAddress & ":" & Client.Port)
                     Catch

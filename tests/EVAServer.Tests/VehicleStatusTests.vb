@@ -62,6 +62,13 @@ Public Class VehicleStatusTests
                 ca.Send(":FZ:|62222222|4|" & Time)
                 cb.Expect(":FZ:|62222222|4|")
             End Using
+            ' A restarted upstream server gets the link back at the next connect tick.
+            a.Stop()
+            a.Start(AAFA)
+            Using ca As New LineClient(AAFA, "aafkey"), cb As New LineClient(AAFB, "aafkey")
+                ca.Send(":FZ:|62222222|2|" & Now.ToString("dd.MM.yyyy HH:mm:ss"))
+                cb.Expect(":FZ:|62222222|2|", 45)
+            End Using
         End Using
     End Sub
 
@@ -82,11 +89,18 @@ Public Class VehicleStatusTests
                 fms.Send("FMSTlg" & vbTab & "61234567" & vbTab & "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "10" & vbTab & "e" & vbTab & "0" & vbTab & "f" & vbTab & "g" & vbTab & "h" & vbTab & "i" & vbTab & "12345673")
                 Assert.Matches(":FP:\|61234567\|8\.6868\d\d\|50\.6857\d\d\|", aaf.Expect(":FP:"))
                 Assert.Empty(aaf.Lines.Where(Function(l) l.Contains("71234567")))
+                ' The same position from a Crusader decoder, its hex in apostrophes.
+                aaf.Lines.Clear()
+                fms.Send(String.Join("#![]!#", {"x", "y", "61234567", "10", "a", "false", "b", "c", "d", "e", "f", "EGLOF_GPSINFO : '12345673'"}))
+                Assert.Matches(":FP:\|61234567\|8\.6868\d\d\|50\.6857\d\d\|", aaf.Expect(":FP:"))
+                fms.Send("FMSTlg" & vbTab & "61234567" & vbTab & "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "6" & vbTab & "e" & vbTab & "0")
+                aaf.Expect(":FZ:|61234567|6|")
             End Using
+            ' The state, with the time of status 6 as its last field, is kept over a restart.
             srv.Stop()
             srv.Start(AAFPort)
             Using aaf As New LineClient(AAFPort, "aafkey")
-                aaf.Expect(":FZ:|61234567|3|")
+                Assert.StartsWith(Now.ToString("dd.MM.yyyy"), aaf.Expect(":FZ:|61234567|6|").Split("|"c)(10))
             End Using
         End Using
     End Sub
