@@ -164,8 +164,8 @@ Partial Public Class Form1
                                 F2.DateTimeS2 = XDate(DI2(9))
                                 F2.DateTimeS3 = XDate(DI2(6))
                                 F2.DateTimeS4 = XDate(DI2(7))
-                                F2.DateTimeS7 = XDate(DI2(10))
-                                F2.DateTimeS8 = XDate(DI2(11))
+                                If UBound(DI2) >= 10 Then F2.DateTimeS7 = XDate(DI2(10))
+                                If UBound(DI2) >= 11 Then F2.DateTimeS8 = XDate(DI2(11))
                                 If UBound(DI2) >= 13 Then
                                     F2.DateTimeZugeteilt = XDate(DI2(12))
                                     F2.DateTimeUebermittelt = XDate(DI2(13))
@@ -243,6 +243,8 @@ Partial Public Class Form1
             ' DoUpdate False lets a caller read several files and refresh the list only once.
             If DoUpdate Then UpdateListView()
         Catch ex As Exception
+            ErrLogWrite("LogRead: " & ex.ToString)
+            If S1 IsNot Nothing Then S1.Close()
         End Try
     End Sub
     Public Sub LogReadWrite(Filename As String)
@@ -289,6 +291,7 @@ Partial Public Class Form1
             UpdateListView()
         Catch ex As Exception
             ErrLogWrite("LogReadWrite: " & ex.ToString)
+            If S1 IsNot Nothing Then S1.Close()
         End Try
     End Sub
     Public Sub LogReadWriteDecrypt(Filename As String)
@@ -312,6 +315,8 @@ Partial Public Class Form1
             S2.Close()
         Catch ex As Exception
             ErrLogWrite("LogReadWriteDecr: " & ex.ToString)
+            If S1 IsNot Nothing Then S1.Close()
+            If S2 IsNot Nothing Then S2.Close()
         End Try
     End Sub
 

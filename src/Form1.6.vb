@@ -650,6 +650,7 @@ Partial Public Class Form1
             ' values. Any other error is logged, and the lines after the failing one are not
             ' applied.
             ErrLogWrite("LoadConfig: " + ex.ToString)
+            If Reader IsNot Nothing Then Reader.Close()
         End Try
     End Sub
 

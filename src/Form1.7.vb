@@ -32,9 +32,10 @@ Partial Public Class Form1
         ' A missing file leaves the current EMColl untouched.
         If My.Computer.FileSystem.FileExists(filename) = False Then Exit Sub
 
+        Dim objReader As System.IO.StreamReader = Nothing
         Try
+            objReader = New System.IO.StreamReader(filename, System.Text.Encoding.Default)
             EMColl.Clear()
-            Dim objReader As New System.IO.StreamReader(filename, System.Text.Encoding.Default)
             Do While Not objReader.EndOfStream
                 Dim sWektor As String = objReader.ReadLine()
 
@@ -106,6 +107,7 @@ Partial Public Class Form1
         Catch ex As Exception
             'Loggen
             ErrLogWrite("LoadFMS: " & ex.ToString())
+            If objReader IsNot Nothing Then objReader.Close()
         End Try
     End Sub
 

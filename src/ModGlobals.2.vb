@@ -404,7 +404,8 @@ Module ModGlobals
         S = Replace(S, "%C2%B0", "°", , , CompareMethod.Text)
         S = Replace(S, "%C2%B2", "²", , , CompareMethod.Text)
         S = Replace(S, "%C2%B3", "³", , , CompareMethod.Text)
-        S = Replace(S, "%C2%BF", "€", , , CompareMethod.Text)
+        S = Replace(S, "%C2%BF", "¿", , , CompareMethod.Text)
+        S = Replace(S, "%E2%82%AC", "€", , , CompareMethod.Text)
         S = Replace(S, "%C2%A7", "§", , , CompareMethod.Text)
         S = Replace(S, "%C3%9F", "ß", , , CompareMethod.Text)
         S = Replace(S, "%C3%A4", "ä", , , CompareMethod.Text)
@@ -459,7 +460,7 @@ Module ModGlobals
         Return S
     End Function
     Public Function JSON2Text(ByVal S As String) As String
-        S = Replace(S, "\uc2b0", "°", , , CompareMethod.Text)
+        S = Replace(S, "\u00b0", "°", , , CompareMethod.Text)
         S = Replace(S, "\u0026", "&")  '&
         S = Replace(S, "\u003c", "<")  '<
         S = Replace(S, "\u003d", "=")  '=
@@ -569,6 +570,7 @@ Module ModGlobals
         S = Replace(S, vbTab, "\t")
         S = Replace(S, vbCrLf, "\n")
         S = Replace(S, vbCr, "\r")
+        S = Replace(S, vbLf, "\n")
         S = Replace(S, Chr(34), "\" & Chr(34))
         Return S
     End Function
@@ -715,8 +717,8 @@ Module ModGlobals
         S = Replace(S, "&gt;", ">")
         S = Replace(S, "&lt;", "<")
         S = Replace(S, "&quot;", "'")
-        S = Replace(S, "&amp;", "&") 'immer als letztes ersetzen (manchmal ist aus & bereits  &amp;  geworden)
         S = Replace(S, "&#039;", "'")
+        S = Replace(S, "&amp;", "&") 'immer als letztes ersetzen (manchmal ist aus & bereits  &amp;  geworden)
         Return Trim(S & " ")
     End Function
     Public Function GetHash(ByVal S As String, ByVal L As Integer) As String
@@ -1097,7 +1099,7 @@ Module ModGlobals
 
             AddHandler client.UploadDataCompleted, AddressOf WebCompletedPOST
             If SettingLogHTTP > 2 Then LogWrite("FeuerSoftSendDataPOST: " & URL & "/" & Postdata, "Logs\HTTP_" & Now.ToString("yyyyMMdd") & ".log")
-            If Postdata.Length > 10 Then client.UploadDataAsync(myuri, "POST", System.Text.Encoding.UTF8.GetBytes(Postdata))
+            If Postdata.Length > 10 Then client.UploadDataAsync(myuri, "POST", System.Text.Encoding.UTF8.GetBytes(Postdata)) Else client.Dispose()
 
         Catch ex As Exception
             ErrLogWrite("FeuerSoftSendDataPOST:" & ex.Message)

@@ -49,7 +49,7 @@ Public Class FeedsTests
     Public Sub XMLFolderImportAndAutoFileBecomeIncidents()
         Dim Port As Integer = ChildProcess.FreePort(), AAFPort As Integer = ChildProcess.FreePort()
         Using srv As New ServerProcess(Config(Port) & "AAFLOCALPORT=" & AAFPort & vbLf & "KRYPTSTATUS=aafkey" & vbLf & "EDOKUXMLFILEGRPRI=FW1" & vbLf &
-                                       "EDOKUAUTOFILE=auto.eva" & vbLf & "EDOKUAUTOFILEGRPRI=FW1" & vbLf & "XMLINTERVALL=20" & vbLf)
+                                       "EDOKUAUTOFILE=AutoEinsatz.eva" & vbLf & "EDOKUAUTOFILEGRPRI=FW1" & vbLf & "XMLINTERVALL=20" & vbLf)
             ' Folder settings are absolute paths on this host: Mono does not resolve a relative
             ' one that ends in a backslash.
             srv.WriteFile("server.cfg", srv.ReadFile("server.cfg") & "EDOKUXMLDIR=" & Path.Combine(srv.Dir, "xml") & vbLf)
@@ -63,8 +63,15 @@ Public Class FeedsTests
                 Assert.True(ChildProcess.WaitFor(Function() Not File.Exists(Path.Combine(srv.Dir, "xml", "alarm.xml"))))
             End Using
             Dim EID As String = Now.ToString("yyyyMMddHHmmss") & "AU"
-            srv.WriteFile("auto.eva", ClientServerTests.Line(EID, "LST", "16", Now.ToString("dd.MM.yy HH:mm:ss")) & vbLf & ClientServerTests.Line(EID, "LST", "15", "TH Tür öffnen") & vbLf)
-            Assert.True(ChildProcess.WaitFor(Function() Not File.Exists(Path.Combine(srv.Dir, "auto.eva")), 40))
+            Using carl = Login(Port, "carl")
+                carl.Expect("GRUPPEN|")
+                ' A vehicle's second message is merged into its first, which has fewer fields.
+                srv.WriteFile("AutoEinsatz.eva", String.Join(vbLf, {Line(EID, "LST", "16", Now.ToString("dd.MM.yy HH:mm:ss")), Line(EID, "LST", "15", "TH Tür öffnen"),
+                                                                     Line(EID, "LST", "42", "LF 1" & RS & "9" & RS & "A1" & RS & "61234567" & RS & "Angriff" & RS & "0" & RS & "" & RS & "" & RS & "" & RS & ""),
+                                                                     Line(EID, "LST", "42", "LF 1" & RS & "9" & RS & "A1" & RS & "61234567" & RS & "Angriff" & RS & "0" & RS & "" & RS & "" & RS & "" & RS & "" & RS & "" & RS & "")}) & vbLf)
+                Assert.True(ChildProcess.WaitFor(Function() Not File.Exists(Path.Combine(srv.Dir, "AutoEinsatz.eva")), 40))
+                carl.Expect("|42|&|LF 1")
+            End Using
             Assert.Equal(1, Incidents(Port, "Kleinbrand*B1"))
             Assert.Equal(1, Incidents(Port, "TH Tür öffnen"))
         End Using
