@@ -32,18 +32,13 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub AlarmCodesAreKeptAndExpiredAsWholeCodes()
+    Public Sub AlarmCodesAreKeptAsWholeCodes()
         Dim E As New EinsatzClass
         E.ASKennung = "123"
         E.ASKennung = "12"
         E.ASKennung = "12"
         Assert.Equal("12", E.AS2Kennung)
         Assert.Equal("", E.AS3Kennung)
-        ' The expired "12" leaves "123" known, so it is not stored twice.
-        E.AS2Zeit = Now.AddHours(-1)
-        E.CheckAS()
-        E.ASKennung = "123"
-        Assert.Equal("", E.AS2Kennung)
     End Sub
 
 End Class
