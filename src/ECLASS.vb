@@ -674,9 +674,6 @@ Public Class GKclass
     ''' ellipsoid of these constants, not yet WGS84.
     ''' </summary>
     Shared Sub gauss_krueger_nach_geographisch(ByVal hw As Double, ByVal rw As Double, ByRef Lat As Double, ByRef Lon As Double)
-        Dim n As System.Drawing.PointF
-        n.X = 0
-        n.Y = 0
         Dim rechtsOffset As Double
         Dim elliptizitaet_quadrat As Double = 0.0067192188
         Dim radius_a As Double = 6398786.849
@@ -685,12 +682,12 @@ Public Class GKclass
         Dim Radius_nullkreis As Double
         Dim phi As Double
         Dim b As Double
-        Dim c As Double
-        Dim t As Double
-        Dim eta2 As Double
+        Dim Eta2 As Double
+        Dim QuerRadius As Double
+        Dim TanPhi As Double
         Dim n2 As Double
         Dim breite As Double
-        Dim n4 As Double
+        Dim Laenge As Double
         ' The millions digit of rw is the strip number. Example: rw = 3512345 gives streifen 3 and
         ' rechtsOffset 12345 m east of the strip centre, which lies at 500000.
         Dim streifen As Integer = Convert.ToInt32(Math.Floor(rw / 1000000))
@@ -703,16 +700,16 @@ Public Class GKclass
         ' 57.29577951308232 is 180/π, so phi is in radians.
         phi = Radius_nullkreis / 57.29577951308232
         b = Math.Cos(phi)
-        c = elliptizitaet_quadrat * (b * b)
-        t = radius_a / Math.Sqrt(1 + c)
-        eta2 = Math.Tan(phi)
-        n2 = rechtsOffset / t
-        breite = phi - n2 * n2 * eta2 * (1 + c) / 2 + n2 * n2 * n2 * n2 * eta2 * (5 + 3 * eta2 * eta2 + 6 * c - 6 * c * eta2 * eta2) / 24
+        Eta2 = elliptizitaet_quadrat * (b * b)
+        QuerRadius = radius_a / Math.Sqrt(1 + Eta2)
+        TanPhi = Math.Tan(phi)
+        n2 = rechtsOffset / QuerRadius
+        breite = phi - n2 * n2 * TanPhi * (1 + Eta2) / 2 + n2 * n2 * n2 * n2 * TanPhi * (5 + 3 * TanPhi * TanPhi + 6 * Eta2 - 6 * Eta2 * TanPhi * TanPhi) / 24
         breite *= 57.29577951308232
         ' The strip's central meridian lies at 3° times the strip number, e.g. strip 3 at 9°.
-        n4 = (n2 - n2 * n2 * n2 * (1 + 2 * eta2 * eta2 + c) / 6 + n2 * n2 * n2 * n2 * n2 * (1 + 28 * eta2 * eta2 + 24 * eta2 * eta2 * eta2 * eta2) / 120) * 57.29577951308232 / b + streifen * 3
+        Laenge = (n2 - n2 * n2 * n2 * (1 + 2 * TanPhi * TanPhi + Eta2) / 6 + n2 * n2 * n2 * n2 * n2 * (1 + 28 * TanPhi * TanPhi + 24 * TanPhi * TanPhi * TanPhi * TanPhi) / 120) * 57.29577951308232 / b + streifen * 3
         Lat = breite
-        Lon = n4
+        Lon = Laenge
     End Sub
     ''' <summary>
     ''' Longitude comes first, latitude second, the reverse of the output order of
@@ -721,14 +718,14 @@ Public Class GKclass
     ''' </summary>
     Shared Sub HelmertTransformation(ByVal in_lg As Double, ByVal in_bg As Double, ByRef lg As Double, ByRef bg As Double)
         Dim Nenner As Double
-        Dim x1d As Double
+        Dim X As Double
+        Dim Y As Double
+        Dim Z As Double
         Dim X2 As Double
-        Dim x3d As Double
-        Dim YD As Double
-        Dim zd As Double
+        Dim Y2 As Double
         Dim rres As Double
-        Dim latd As Double
-        Dim e_kw_x_qu As Double
+        Dim Z2 As Double
+        Dim altdVorher As Double
         Dim bgd As Double
         Dim altd As Double
         Dim lgd As Double
@@ -761,35 +758,35 @@ Public Class GKclass
         Nenner = Math.Sqrt(Nenner)
         Nenner = maj_axis / Nenner
         ' Geographic coordinates are turned into Cartesian X, Y, Z on the source ellipsoid.
-        x1d = Nenner * Math.Cos(bgd) * Math.Cos(lgd)
-        X2 = Nenner * Math.Cos(bgd) * Math.Sin(lgd)
-        x3d = Nenner * (1 - e_quadrat) * Math.Sin(bgd)
-        ' YD, zd and latd hold the shifted X, Y and Z. xd is the scale change, yaw, pitch and roll
+        X = Nenner * Math.Cos(bgd) * Math.Cos(lgd)
+        Y = Nenner * Math.Cos(bgd) * Math.Sin(lgd)
+        Z = Nenner * (1 - e_quadrat) * Math.Sin(bgd)
+        ' X2, Y2 and Z2 hold the shifted X, Y and Z. xd is the scale change, yaw, pitch and roll
         ' are small rotation angles in radians, and t_x, t_y, t_z are shifts in metres.
-        YD = (1 + xd) * x1d + yaw * X2 - roll * x3d + t_x
-        zd = -yaw * x1d + (1 + xd) * X2 + pitch * x3d + t_y
-        latd = roll * x1d - pitch * X2 + (1 + xd) * x3d + t_z
+        X2 = (1 + xd) * X + yaw * Y - roll * Z + t_x
+        Y2 = -yaw * X + (1 + xd) * Y + pitch * Z + t_y
+        Z2 = roll * X - pitch * Y + (1 + xd) * Z + t_z
         ' Atan of the ratio, not Atan2, so the longitude is right only between −90° and 90°.
-        lgd = Math.Atan(zd / YD)
-        altd = YD * YD + zd * zd
+        lgd = Math.Atan(Y2 / X2)
+        altd = X2 * X2 + Y2 * Y2
         altd = Math.Sqrt(altd)
-        altd = latd / altd
+        altd = Z2 / altd
         altd = Math.Atan(altd)
-        e_kw_x_qu = 99999999.0#
+        altdVorher = 99999999.0#
         ' Fixed-point iteration for the latitude, starting from the spherical estimate. It stops
         ' once a step changes it by less than 1e-15 rad. flat_get is used as the squared
         ' eccentricity here.
         Do
-            e_kw_x_qu = altd
+            altdVorher = altd
             Nenner = (Math.Sin(altd))
             Nenner = 1 - flat_get * Nenner * Nenner
             Nenner = Math.Sqrt(Nenner)
             Nenner = maj_axis_get / Nenner
-            altd = YD * YD + zd * zd
+            altd = X2 * X2 + Y2 * Y2
             altd = Math.Sqrt(altd)
-            rres = (Math.Atan((latd + (flat_get * Nenner * (Math.Sin(e_kw_x_qu)))) / altd))
+            rres = (Math.Atan((Z2 + (flat_get * Nenner * (Math.Sin(altdVorher)))) / altd))
             altd = rres
-        Loop While Math.Abs(altd - e_kw_x_qu) >= 1.0E-15
+        Loop While Math.Abs(altd - altdVorher) >= 1.0E-15
         bg = (altd / Math.PI) * 180
         lg = (lgd / Math.PI) * 180
     End Sub

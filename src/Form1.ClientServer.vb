@@ -43,7 +43,7 @@ Partial Public Class Form1
 
             Dim EinsatzGrp As String
             Dim Gruppenlevel As Integer
-            Dim Clientash As Boolean
+            Dim CheckTimeStamp As Boolean
             Dim pRet As Integer
 
             If (EinsatzID.Length > 5) AndAlso GeloeschteEinsaetze.Contains("$" & EinsatzID & "$") Then
@@ -77,7 +77,7 @@ Partial Public Class Form1
                         Absender = aData(6).Trim
                     End If
                     If Empfänger.Contains("@") Then
-                        Dim MailOpts As MailOptionen = CInt(MailOptionen.Alle)
+                        Dim MailOpts As MailOptionen = MailOptionen.Alle
                         If CInt(Val(aData(4))) > 0 Then
                             MailOpts = CInt(Val(aData(4)))
                         End If
@@ -85,9 +85,9 @@ Partial Public Class Form1
                     End If
                 Else
                     '0: Senden Einsatz an Clients
-                    Clientash = False
-                    If lUser.Typ = 3 Then Clientash = True
-                    pRet = ProcData(lData, False, lUser.GruppePri, "", "", Clientash, "")
+                    CheckTimeStamp = False
+                    If lUser.Typ = 3 Then CheckTimeStamp = True
+                    pRet = ProcData(lData, False, lUser.GruppePri, "", "", CheckTimeStamp, "")
                     If pRet = -1 And ClID <> "" Then '0: Einsatz vorhanden
                         If DebugMode Then
                             DebugLogWrite("Dupl:" + lData)

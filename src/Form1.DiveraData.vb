@@ -15,7 +15,7 @@ Partial Public Class Form1
             If URL.Contains("api/v2/alarms") Or (S.Contains("""id""") And S.Contains("""title""")) Then
                 Dim js As New JavaScriptSerializer()
                 Dim jsU = js.Deserialize(Of Divera_EinsatzV2())(Items)
-                Dim EusteurAll As Divera_EinsatzAll() = js.Deserialize(Of Divera_EinsatzAll())(S)
+                Dim EinsatzAll As Divera_EinsatzAll() = js.Deserialize(Of Divera_EinsatzAll())(S)
             End If
         Catch ex As Exception
             ErrLogWrite("ProcDiveraEinsatzDataAll: " & ex.ToString & "=>" & S)

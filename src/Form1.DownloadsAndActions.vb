@@ -501,7 +501,7 @@ Partial Public Class Form1
                 Next
 
                 Dim DiveraUrl As String =
-                    "https://www.divera247.com/api/alarm?accesskey=" & DiveraKeyAlarm &
+                    DiveraAPI & "alarm?accesskey=" & DiveraKeyAlarm &
                     "&type=" & URLfromTextDivera(E.StichwortText) &
                     "&text=" & URLfromTextDivera(E.Text) &
                     "&address=" & URLfromTextDivera(E.Ort & ", " & Trim(E.Strasse &

@@ -17,13 +17,12 @@ Partial Public Class Form1
             If BotID.Length < 20 Or ChatID.Length < 5 Then Exit Sub
             ' Only the text is escaped with FixURL. BotID and ChatID go into the URL as given.
             Dim URL As String = "https://api.telegram.org/bot" & BotID & "/sendMessage?chat_id=" & ChatID & "&text=" & FixURL(Text)
-            Dim uri33 As New Uri(URL)
-            Dim WClientXYZ As New CGWebClient
-            WClientXYZ.ULRorg = URL
-            WClientXYZ.Timeout = 5000
+            Dim TelegramClient As New CGWebClient
+            TelegramClient.ULRorg = URL
+            TelegramClient.Timeout = 5000
             ' The request starts asynchronously and its result is not handled here. Only
             ' exceptions thrown while starting it reach the error log.
-            WClientXYZ.DownloadStringAsync(uri33)
+            TelegramClient.DownloadStringAsync(New Uri(URL))
         Catch ex As Exception
             ErrLogWrite("SendTelegramText:" & ex.Message)
         End Try

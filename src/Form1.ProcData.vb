@@ -3,9 +3,7 @@ Imports System.Net.Mail
 Imports System.Net.Sockets
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Security.Cryptography
-Imports EVA_Server.Streaming
 Imports EVA_Server.TCPsck
-Imports EVA_Server.WebMessage
 Imports System.IO.Ports
 
 Partial Class Form1
