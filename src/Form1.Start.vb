@@ -67,12 +67,12 @@ Partial Public Class Form1
             End If
 
             If Command.ToLower.Contains("/nowarn") Then
-                Command2 = Command.ToLower.Replace("/nowarn", "").Trim
+                ConfigArgument = Command.ToLower.Replace("/nowarn", "").Trim
                 HideDemoMessage = True
             End If
 
-            If Command2.Trim <> "" Then
-                FileNameConfig = Command2.Trim
+            If ConfigArgument.Trim <> "" Then
+                FileNameConfig = ConfigArgument.Trim
 
                 My.Computer.FileSystem.CurrentDirectory = WorkDir
                 If My.Computer.FileSystem.FileExists(FileNameConfig) Then
@@ -247,8 +247,7 @@ Partial Public Class Form1
                     Dim OrganizeAccount As String = GETHTTPstring(SSLCLJWTURL, 3000)
                     If OrganizeAccount.Contains("""data""") And OrganizeAccount.Contains("""jwt""") Then
                         Dim ser As New System.Web.Script.Serialization.JavaScriptSerializer
-                        Dim m As Divera_result_JWT = Nothing
-                        m = ser.Deserialize(Of Divera_result_JWT)(OrganizeAccount)
+                        Dim m As Divera_result_JWT = ser.Deserialize(Of Divera_result_JWT)(OrganizeAccount)
                         If m.success = True Then UpdateJWTSSLcl(m.data.jwt)
                     End If
                 End If

@@ -40,7 +40,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Command line captured once when the form is created.
     ''' </summary>
-    Private Command2 As String = Command()
+    Private ConfigArgument As String = Command()
     Private HideDemoMessage As Boolean = False
     Private CookieJar As New Net.CookieCollection
     Private UpstreamAAFcount As Integer = 0
