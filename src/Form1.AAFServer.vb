@@ -125,7 +125,7 @@ Partial Public Class Form1
             ErrLogWrite("sconAAF:" & ex.ToString)
         End Try
     End Sub
-    Private Sub sdisAFF(Mess As String) Handles sAAF.ClientDisconnected
+    Private Sub sdisAAF(Mess As String) Handles sAAF.ClientDisconnected
         RecDataOffenAAF.Remove(Mess)
     End Sub
 

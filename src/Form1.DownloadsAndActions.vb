@@ -124,7 +124,7 @@ Partial Public Class Form1
 
             Dim cg = New CGWebClient With {.Tile = "eMonitor",
                                     .Filename = "",
-                                    .ULRorg = eMonitorURL, .OvlNum = 0, .RetryCnt = 0}
+                                    .URLorg = eMonitorURL, .OvlNum = 0, .RetryCnt = 0}
             cg.CookieContainer.Add(CookieJar)
             AddHandler cg.DownloadDataCompleted, AddressOf wbCompletedEMonitorXML
             cg.Timeout = 9000
@@ -142,7 +142,7 @@ Partial Public Class Form1
         Dim cg As CGWebClient = CType(sender, CGWebClient)
         Dim Num As Integer = 1
 
-        CookieJar = cg.CookieContainer.GetCookies(New Uri(cg.ULRorg))
+        CookieJar = cg.CookieContainer.GetCookies(New Uri(cg.URLorg))
 
         If Not e.Cancelled Then
             If e.Error IsNot Nothing Then
@@ -184,7 +184,7 @@ Partial Public Class Form1
         Try
             Dim cg = New CGWebClient With {.Tile = "NBXziel",
                                     .Filename = "",
-                                    .ULRorg = URL, .OvlNum = Num, .RetryCnt = 0}
+                                    .URLorg = URL, .OvlNum = Num, .RetryCnt = 0}
             AddHandler cg.DownloadDataCompleted, AddressOf wbCompletedNBXzielXML
             cg.Timeout = 7500
             cg.Proxy = HTTPProxy
@@ -202,7 +202,7 @@ Partial Public Class Form1
                 ErrLogWrite("wbNBXzielXML-Err: " & e.Error.ToString)
                 If cg.RetryCnt = 0 Then
                     cg.RetryCnt += 1
-                    cg.DownloadDataAsync(New Uri(cg.ULRorg))
+                    cg.DownloadDataAsync(New Uri(cg.URLorg))
                 End If
             Else
                 Dim ResultString As String
@@ -531,7 +531,7 @@ Partial Public Class Form1
     Public Sub GetURLAsyncFS(ByVal URL As String, ByVal AuthToken As String)
         Dim cg As New CGWebClient
         Try
-            cg.ULRorg = URL
+            cg.URLorg = URL
             cg.RetryCnt = 0
             AddHandler cg.DownloadStringCompleted, AddressOf wbCompletedURL
             cg.Timeout = 8000
@@ -551,7 +551,7 @@ Partial Public Class Form1
 
     Public Sub GetURLAsync(ByVal URL As String, Optional ByVal TILE As String = "")
         Try
-            Dim cg = New CGWebClient With {.ULRorg = URL, .RetryCnt = 0}
+            Dim cg = New CGWebClient With {.URLorg = URL, .RetryCnt = 0}
             AddHandler cg.DownloadStringCompleted, AddressOf wbCompletedURL
             cg.Timeout = 8000
             cg.Encoding = Encoding.Default

@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Globalization
 
 Imports EVA_Server.TCPsck
-Imports EVA_Server.FMS32
 Imports System.Threading
 Imports System.Runtime.Remoting.Channels
 

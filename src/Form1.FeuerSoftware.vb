@@ -18,7 +18,7 @@ Partial Public Class Form1
             ' Only the text is escaped with FixURL. BotID and ChatID go into the URL as given.
             Dim URL As String = "https://api.telegram.org/bot" & BotID & "/sendMessage?chat_id=" & ChatID & "&text=" & FixURL(Text)
             Dim TelegramClient As New CGWebClient
-            TelegramClient.ULRorg = URL
+            TelegramClient.URLorg = URL
             TelegramClient.Timeout = 5000
             ' The request starts asynchronously and its result is not handled here. Only
             ' exceptions thrown while starting it reach the error log.

@@ -30,34 +30,34 @@ Partial Public Class Form1
                 End If
                 ' The host match is case-insensitive. The "247" check below matches any URL
                 ' containing those digits, so it covers both divera247 and staging247.
-                If wb.ULRorg.ToLower.Contains("feuersoftware") Then StatuseMonitor(Now.ToString("HH:mm:ss") & " - FehlerFS!")
-                If wb.ULRorg.Contains("247") Then StatuseMonitor(Now.ToString("HH:mm:ss") & " - Fehler247!")
+                If wb.URLorg.ToLower.Contains("feuersoftware") Then StatuseMonitor(Now.ToString("HH:mm:ss") & " - FehlerFS!")
+                If wb.URLorg.Contains("247") Then StatuseMonitor(Now.ToString("HH:mm:ss") & " - Fehler247!")
             Else
                 If DebugMode Then DebugLogWrite("URL Result:" & e.Result)
-                If wb.ULRorg.ToLower.Contains("divera247") Then
-                    If wb.ULRorg.ToLower.Contains("api/last-alarm") Then
+                If wb.URLorg.ToLower.Contains("divera247") Then
+                    If wb.URLorg.ToLower.Contains("api/last-alarm") Then
                         ' An empty Tile means the default group files are used. Otherwise Tile is
                         ' the only target and the other two targets are passed empty.
                         If wb.Tile = "" Then
-                            ProcDiveraEinsatzDataLast(e.Result, wb.ULRorg, eDokuXMLFileGrPri, eDokuXMLFileGrRW, eDokuXMLFileGrRO)
+                            ProcDiveraEinsatzDataLast(e.Result, wb.URLorg, eDokuXMLFileGrPri, eDokuXMLFileGrRW, eDokuXMLFileGrRO)
                         Else
-                            ProcDiveraEinsatzDataLast(e.Result, wb.ULRorg, wb.Tile, "", "")
+                            ProcDiveraEinsatzDataLast(e.Result, wb.URLorg, wb.Tile, "", "")
                         End If
                     End If
-                    If wb.ULRorg.ToLower.Contains("api/v2/pull/all") Then
+                    If wb.URLorg.ToLower.Contains("api/v2/pull/all") Then
                         ProcDiveraUnitData(e.Result)
                     End If
                 End If
-                If wb.ULRorg.ToLower.Contains("staging247") Then
-                    If wb.ULRorg.ToLower.Contains("api/last-alarm") Then
+                If wb.URLorg.ToLower.Contains("staging247") Then
+                    If wb.URLorg.ToLower.Contains("api/last-alarm") Then
                         If wb.Tile = "" Then
-                            ProcDiveraEinsatzDataLast(e.Result, wb.ULRorg, eDokuXMLFileGrPri, eDokuXMLFileGrRW, eDokuXMLFileGrRO)
+                            ProcDiveraEinsatzDataLast(e.Result, wb.URLorg, eDokuXMLFileGrPri, eDokuXMLFileGrRW, eDokuXMLFileGrRO)
                         Else
-                            ProcDiveraEinsatzDataLast(e.Result, wb.ULRorg, wb.Tile, "", "")
+                            ProcDiveraEinsatzDataLast(e.Result, wb.URLorg, wb.Tile, "", "")
                         End If
                     End If
                 End If
-                If wb.ULRorg.ToLower.Contains("feuersoftware") Then
+                If wb.URLorg.ToLower.Contains("feuersoftware") Then
                     ProcFSResult(e.Result)
                 End If
             End If

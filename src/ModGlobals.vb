@@ -1089,7 +1089,7 @@ Module ModGlobals
             Dim tUri = New Uri(URL)
             Dim myuri As Uri = tUri
             Dim client As New CGWebClient()
-            client.ULRorg = URL
+            client.URLorg = URL
             client.Timeout = 3000
             client.AcceptType = "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8"
             client.Headers.Add("Accept-Language: de-de,en-us;q=0.7,en;q=0.3")
@@ -1110,7 +1110,7 @@ Module ModGlobals
     Public Sub WebCompletedPOST(sender As Object, ByVal e As System.Net.UploadDataCompletedEventArgs)
         Dim client As CGWebClient = sender
         If Not IsNothing(e.Error) Then
-            If DebugMode Or SettingLogHTTP > 2 Then LogWrite(client.ULRorg & " =POSTERROR=>" & e.Error.Message, "Logs\HTTP_" & Now.ToString("yyyyMMdd") & ".log")
+            If DebugMode Or SettingLogHTTP > 2 Then LogWrite(client.URLorg & " =POSTERROR=>" & e.Error.Message, "Logs\HTTP_" & Now.ToString("yyyyMMdd") & ".log")
         Else
             If Not IsNothing(e.Result) Then
                 Dim size As Integer = e.Result.Length

@@ -441,13 +441,13 @@ Module ModHTTP
 
                     ' Nur was mit Leserecht
                     If Zugriff > 0 Then
-                        Dim Eliste3 = EListeToWS(EListe(i))
+                        Dim EintragWS = EListeToWS(EListe(i))
                         If Zugriff = 2 Then
-                            Eliste3.CanWrite = True
+                            EintragWS.CanWrite = True
                         Else
-                            Eliste3.CanWrite = False
+                            EintragWS.CanWrite = False
                         End If
-                        EListeToJSON = EListeToJSON & ToJSON(Eliste3) & "," & vbCrLf
+                        EListeToJSON = EListeToJSON & ToJSON(EintragWS) & "," & vbCrLf
                     End If
 
                 End If

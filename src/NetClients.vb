@@ -262,7 +262,7 @@ Public Class CGWebClient
     Public PicY As Integer
     Public Filename As String = ""
     Public Tile As String = ""
-    Public ULRorg As String = ""
+    Public URLorg As String = ""
     Public RetryCnt As Integer = 0
     Public OvlNum As Integer = -1
     Public AcceptType As String = ""

@@ -196,17 +196,16 @@ oErr:
 
 
         ''' <summary>
-        ''' The Boolean passed is SslStream's leaveInnerStreamOpen argument. False means closing
-        ''' sslStream also closes the network stream.
+        ''' With leaveInnerStreamOpen False, closing sslStream also closes the network stream.
         ''' </summary>
         Public Sub New(theClient As TcpClient, ByRef certValidationCallback As RemoteCertificateValidationCallback, ByRef xParent As SecureTcpServer)
             Me.Client = theClient
             Me.Client.SendBufferSize = 1000
-            Dim userCertificateSelectionCallback As Boolean = False
+            Dim leaveInnerStreamOpen As Boolean = False
             If certValidationCallback IsNot Nothing Then
-                Me.sslStream = New SslStream(Me.Client.GetStream, userCertificateSelectionCallback, certValidationCallback)
+                Me.sslStream = New SslStream(Me.Client.GetStream, leaveInnerStreamOpen, certValidationCallback)
             Else
-                Me.sslStream = New SslStream(Me.Client.GetStream, userCertificateSelectionCallback)
+                Me.sslStream = New SslStream(Me.Client.GetStream, leaveInnerStreamOpen)
             End If
             ' Computed once at connect. If the endpoint cannot be read, the getters already
             ' disconnect the client here.
@@ -793,16 +792,16 @@ oErr:
     ''' client does its handshake.
     ''' </summary>
     Private Sub OnAcceptConnectionSub(result As IAsyncResult)
-        Dim other As TcpListener = TryCast(result.AsyncState, TcpListener)
+        Dim Listener As TcpListener = TryCast(result.AsyncState, TcpListener)
         Dim Client As SecureTcpServer.ClientClass = Nothing
         Try
             If Me.started Then
-                other.BeginAcceptTcpClient(Me.onAcceptConnection, other)
+                Listener.BeginAcceptTcpClient(Me.onAcceptConnection, Listener)
             Else
                 Return
             End If
 
-            Dim acceptedTcpClient As TcpClient = other.EndAcceptTcpClient(result)
+            Dim acceptedTcpClient As TcpClient = Listener.EndAcceptTcpClient(result)
             Client = New ClientClass(acceptedTcpClient, certValidationCallback, Me)
 
             ' The client is not in ClientList until the handshake completes in
