@@ -407,7 +407,7 @@ Partial Public Class Form1
         Next
     End Function
 
-    Private Sub TimerMaintenance30min_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerMaintenance10min.Tick
+    Private Sub TimerMaintenance10min_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerMaintenance10min.Tick
         UpdateListView()
         If SSLs IsNot Nothing Then SSLs.CheckAllClients()
 
