@@ -12,37 +12,37 @@ Module ModHTTP
     ''' </summary>
     Public Function SetHeaders(ByRef HeaderDict As Dictionary(Of String, String), HeaderString As String) As String
 
-        Dim kV As String
+        Dim RequestTarget As String
 
         Dim Header() As String
-        Dim RequestLine As Integer
+        Dim HeaderLine As Integer
         Dim keydelimterpos As Integer
         Dim key As String
         Dim value As String
 
 
         SetHeaders = ""
-        kV = ""
+        RequestTarget = ""
 
         ' Without any CRLF, the text counts as an incomplete header. The result is "" and
         ' HeaderDict is left unchanged.
         If (HeaderString.Contains(vbCrLf)) Then
             Header = Split(HeaderString, vbCrLf)
-            For RequestLine = 0 To UBound(Header)
+            For HeaderLine = 0 To UBound(Header)
 
-                If (Header(RequestLine).StartsWith("GET ")) Then
+                If (Header(HeaderLine).StartsWith("GET ")) Then
                     ' The request target is the second space-separated token of the request line;
                     ' the method itself is not returned. A bare "GET " still yields a second,
                     ' empty token.
-                    kV = Split(Header(RequestLine), " ")(1)
+                    RequestTarget = Split(Header(HeaderLine), " ")(1)
                 End If
 
-                If (Header(RequestLine).StartsWith("POST ")) Then
-                    kV = Split(Header(RequestLine), " ")(1)
+                If (Header(HeaderLine).StartsWith("POST ")) Then
+                    RequestTarget = Split(Header(HeaderLine), " ")(1)
                 End If
 
 
-                keydelimterpos = InStr(Header(RequestLine), ": ")
+                keydelimterpos = InStr(Header(HeaderLine), ": ")
 
                 ' A value above 1 requires at least one character before ": ", so a line that
                 ' starts with ": " never adds an empty key.
@@ -51,8 +51,8 @@ Module ModHTTP
                     ' InStr is 1-based, so keydelimterpos is the 0-based index of the space after
                     ' the colon. For "Host: a" it is 5: the key is the first 4 characters and the
                     ' value starts at index 6.
-                    key = Header(RequestLine).Substring(0, keydelimterpos - 1)
-                    value = Header(RequestLine).Substring(keydelimterpos + 1)
+                    key = Header(HeaderLine).Substring(0, keydelimterpos - 1)
+                    value = Header(HeaderLine).Substring(keydelimterpos + 1)
 
                     ' A repeated header replaces the earlier value, so only the last occurrence is
                     ' kept.
@@ -65,17 +65,17 @@ Module ModHTTP
                 End If
 
                 ' Header Complete
-                If (Header(RequestLine) = "") Then
+                If (Header(HeaderLine) = "") Then
                     ' The first empty line ends the header block. Lines after it are never read as
                     ' headers, and the request target found so far is returned.
-                    SetHeaders = kV
+                    SetHeaders = RequestTarget
                     Exit Function
                 End If
 
             Next
         End If
 
-        SetHeaders = kV
+        SetHeaders = RequestTarget
 
     End Function
 
@@ -92,17 +92,17 @@ Module ModHTTP
         ByRef ReqData As String, HeaderString As String) As String
 
         Dim Header() As String
-        Dim RequestLine As Integer
+        Dim HeaderLine As Integer
         Dim keydelimterpos As Integer
 
         Dim key As String
         Dim value As String
-        Dim kV As String
+        Dim RequestTarget As String
 
         Dim LineBreakPos As Integer
 
         ProcHeaders = ""
-        kV = ""
+        RequestTarget = ""
 
         If (HeaderString.Contains(vbCrLf)) Then
 
@@ -117,34 +117,34 @@ Module ModHTTP
             End If
 
             Header = Split(HeaderString, vbCrLf)
-            For RequestLine = 0 To UBound(Header)
+            For HeaderLine = 0 To UBound(Header)
 
                 ' DELETE and OPTIONS targets are picked up too. A request line with any other
                 ' method leaves the result "".
-                If (Header(RequestLine).StartsWith("GET ")) Then
-                    kV = Split(Header(RequestLine), " ")(1)
+                If (Header(HeaderLine).StartsWith("GET ")) Then
+                    RequestTarget = Split(Header(HeaderLine), " ")(1)
                 End If
 
-                If (Header(RequestLine).StartsWith("POST ")) Then
-                    kV = Split(Header(RequestLine), " ")(1)
+                If (Header(HeaderLine).StartsWith("POST ")) Then
+                    RequestTarget = Split(Header(HeaderLine), " ")(1)
                 End If
 
-                If (Header(RequestLine).StartsWith("DELETE ")) Then
-                    kV = Split(Header(RequestLine), " ")(1)
+                If (Header(HeaderLine).StartsWith("DELETE ")) Then
+                    RequestTarget = Split(Header(HeaderLine), " ")(1)
                 End If
 
-                If (Header(RequestLine).StartsWith("OPTIONS ")) Then
-                    kV = Split(Header(RequestLine), " ")(1)
+                If (Header(HeaderLine).StartsWith("OPTIONS ")) Then
+                    RequestTarget = Split(Header(HeaderLine), " ")(1)
                 End If
 
-                keydelimterpos = InStr(Header(RequestLine), ": ")
+                keydelimterpos = InStr(Header(HeaderLine), ": ")
 
                 If (keydelimterpos > 1) Then
 
                     ' Keys and values are trimmed here, unlike in SetHeaders, so trailing spaces
                     ' from the client are not stored.
-                    key = Header(RequestLine).Substring(0, keydelimterpos - 1).Trim
-                    value = Header(RequestLine).Substring(keydelimterpos + 1).Trim
+                    key = Header(HeaderLine).Substring(0, keydelimterpos - 1).Trim
+                    value = Header(HeaderLine).Substring(keydelimterpos + 1).Trim
 
                     If (HeaderDict.ContainsKey(key)) Then
                         HeaderDict.Item(key) = value
@@ -155,15 +155,15 @@ Module ModHTTP
                 End If
 
                 ' Header Complete
-                If (Header(RequestLine) = "") Then
-                    ProcHeaders = kV
+                If (Header(HeaderLine) = "") Then
+                    ProcHeaders = RequestTarget
                     Exit Function
                 End If
 
             Next
         End If
 
-        ProcHeaders = kV
+        ProcHeaders = RequestTarget
 
     End Function
 
